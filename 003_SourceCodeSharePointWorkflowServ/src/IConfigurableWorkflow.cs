@@ -1,0 +1,7 @@
+namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
+{
+	public interface IConfigurableWorkflow
+	{
+		string getXML();
+	}
+}
