@@ -17,7 +17,6 @@ using SourceCode.ProcessFlow2005.Runtime.Collections;
 using SourceCode.ProcessFlow2005.Runtime.Collections.StringStringHashtable;
 using SourceCode.ProcessFlow2005.Runtime.Collections.TargetArrayList;
 using SourceCode.ProcessFlow2005.Runtime.Exceptions;
-using SourceCode.ProcessFlow2005.Runtime.Constants;
 
 namespace SourceCode.ProcessFlow2005.Runtime
 {
@@ -90,7 +89,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 	
 		public Member(string Name, Statuses Status, Actions Action, string Comments, string Description)		
 		{												
-			mGUID = Guid.NewGuid().ToString();						
+			mGUID = System.Guid.NewGuid().ToString();						
 			mName = Name;
 			if(mName.Trim().Length == 0) throw new InvalidValueException("Unable to instantiate a new Member object - the 'Name' parameter contains an invalid value.");
 			mStatus = Status;
@@ -110,7 +109,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		}
 		internal Member(string Name, Statuses Status, Actions Action, string Comments, string Description, Target ParentTarget, Member ParentMember)		
 		{												
-			mGUID = Guid.NewGuid().ToString();						
+			mGUID = System.Guid.NewGuid().ToString();						
 			mName = Name;
 			if(mName.Trim().Length == 0) throw new InvalidValueException("Unable to instantiate a new Member object - the 'Name' parameter contains an invalid value.");
 			mStatus = Status;
@@ -130,7 +129,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		}
 		internal Member(XmlNode Node, Target ParentTarget, Member ParentMember)		
 		{				
-			mGUID = Guid.NewGuid().ToString();	
+			mGUID = System.Guid.NewGuid().ToString();	
 			if(Node == null) throw new InvalidNodeException("Unable to instantiate a new Member object - the Node is empty.");
 			if(Node.Attributes.GetNamedItem("name") == null) throw new MissingAttributeException("Unable to instantiate a new Member object - the 'name' attribute is missing.");
 			if(Node.Attributes.GetNamedItem("comments") == null) throw new MissingAttributeException("Unable to instantiate a new Member object - the 'comments' attribute is missing.");
@@ -250,7 +249,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			string blockname, blockValue;
 			int kk, kkk;			
 
-			string vGuid = Guid.NewGuid().ToString().Replace("-","").Replace("{","").Replace("}","");
+			string vGuid = System.Guid.NewGuid().ToString().Replace("-","").Replace("{","").Replace("}","");
 
 			rtnValue = rtnValue.Replace("[*MEMBERDETAILSICON*]", "images\\details.gif").Replace("[*MEMBERDETAILSCONTROLNAME*]", "det" + vGuid );
 

@@ -382,9 +382,9 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			switch (Type)
 			{
 				case Types.User:
-					// The name, description and comment arguments are not used for a User: the
-					// target and its member are created with empty strings.
-					T = new Target("", "", Type, Action, Status, Comment, true);
+					// A User target and its member are created with the given name, description and
+					// comment.
+					T = new Target(Name, Description, Type, Action, Status, Comment, true);
 				break;
 				case Types.Group:
 					T = new Target(Name, Description, Type, Action, Status, "", false);

@@ -6,8 +6,6 @@ using System.Resources;
 
 using SourceCode.ProcessFlow2005.Runtime;
 using Microsoft.SharePoint;
-using Microsoft.SharePoint.Administration;
-using Microsoft.SharePoint.WebPartPages;
 using Microsoft.SharePoint.Utilities;
 
 namespace SourceCode.SharePointWorkflowServicesWebObject
@@ -24,12 +22,14 @@ namespace SourceCode.SharePointWorkflowServicesWebObject
 			t.CellSpacing = 0;
 			t.CellSpacing = 0;
 			t.BorderWidth = 0;
-			// The || means a null header throws a NullReferenceException before the custom
-			// exception can be raised, and a header with no cells is still accepted.
-			if(Header != null || Header.Cells.Count > 0)
+			// A null header or one without cells raises the exception below.
+			if(Header != null && Header.Cells.Count > 0)
 			{
 				t.Rows.Add(Header);
-				foreach(TableRow row in ReportRows)
+				// Adding a row to t takes it out of the caller's table, so walk a copy of the rows.
+				TableRow[] rows = new TableRow[ReportRows.Count];
+				ReportRows.CopyTo(rows, 0);
+				foreach(TableRow row in rows)
 				{
 					t.Rows.Add(row);
 				}

@@ -4,7 +4,6 @@ using System.Web.UI.WebControls;
 using System.Web.UI.HtmlControls;
 
 using Microsoft.SharePoint;
-using Microsoft.SharePoint.WebPartPages;
 using Microsoft.SharePoint.Utilities;
 
 using System.Resources;
@@ -275,7 +274,7 @@ namespace SourceCode.SharePointWorkflowServicesWebObject
 			newAction.Type = (SourceCode.SharePointWorkflowServices2005.ConfigObject.ActionTypes)Enum.Parse(typeof(SourceCode.SharePointWorkflowServices2005.ConfigObject.ActionTypes), ucCWFData.myState["ActionType"], true);
 
 			//Determin which way the workflow must flow on finish of a certain step.
-			if(newAction.Type == SourceCode.SharePointWorkflowServices2005.ConfigObject.ActionTypes.Approval)
+			if(newAction.Type == SourceCode.SharePointWorkflowServices2005.ConfigObject.ActionTypes.Approved)
 			{
 				//Add successfull process to next action
 				foreach(SourceCode.SharePointWorkflowServices2005.ConfigObject.Action act in ucCWFData.WFConfig.ApprovalActions)
