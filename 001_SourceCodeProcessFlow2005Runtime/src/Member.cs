@@ -32,6 +32,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			{
 				memoryStream = new MemoryStream(byteArray);				
 				SoapFormatter soapFormatter = new SoapFormatter();
+				soapFormatter.SurrogateSelector = DateTimeSurrogate.Selector();
 				object obj = soapFormatter.Deserialize(memoryStream);								
 				member = (Member) obj;
 			}

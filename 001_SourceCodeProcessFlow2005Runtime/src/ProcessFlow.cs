@@ -107,6 +107,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			{
 				// format the deserialized object as soap...
 				SoapFormatter objFormatter = new SoapFormatter();
+				objFormatter.SurrogateSelector = DateTimeSurrogate.Selector();
 				object objObject = objFormatter.Deserialize(objMemoryStream);
 
 				// set result...
