@@ -318,9 +318,9 @@ Public Class ErrorLog
         Return m_Items.GetEnumerator
     End Function
 
-    Public ReadOnly Property Item(ByVal index As Integer) As ErrorLog
+    Public ReadOnly Property Item(ByVal index As Integer) As ErrorLogItem
         Get
-            Return CType(m_Items(index), ErrorLog)
+            Return CType(m_Items(index), ErrorLogItem)
         End Get
     End Property
 

@@ -529,7 +529,7 @@ End Class
             Dim oProcessInstances As ProcessInstances
             If m_ProcSetID > 0 Then
                 oProcessInstances = New ProcessInstances
-                oProcessInstances = oK2Manager.GetProcessInstancesProcSet(m_ProcSetID)
+                oProcessInstances = oK2Manager.GetProcessInstancesProcSet(m_ProcSetID, FolioFilter, OriginatorFilter, FromDate, ToDate)
                 If Not IsNothing(oProcessInstances) Then
                     m_Instances = oProcessInstances
                 End If
