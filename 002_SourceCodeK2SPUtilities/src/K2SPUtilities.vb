@@ -649,7 +649,7 @@ Public Class SPSUtilities
         doc.Attributes.Append(xmlDoc.CreateNode(XmlNodeType.Attribute, "id", ""))
         ' The new id is the current document count plus one, so with 2 documents it becomes
         ' "3".
-        doc.Attributes.Item("id").Value = (xmlDoc.SelectNodes("spsdocuments/documents/document").Count + 1)
+        doc.Attributes.ItemOf("id").Value = (xmlDoc.SelectNodes("spsdocuments/documents/document").Count + 1)
 
         Dim serverElement As XmlNode = xmlDoc.CreateNode(XmlNodeType.Element, "server", "")
         serverElement.InnerText = Server
