@@ -232,6 +232,7 @@ namespace SourceCode.CustomActions
 
         private void btnOK_Click(object sender, EventArgs e)
         {
+            if (!CheckFields()) return;
             // The note is encoded so that characters not allowed in XML names survive storage.
             // LoadData decodes it.
             AddOrUpdateAction(ucCWFData.myState["ActionBase"], XmlConvert.EncodeName(txtUserNote.Text), GetProcessXml());

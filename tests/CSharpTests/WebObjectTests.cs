@@ -2,30 +2,28 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Reflection;
 using System.Resources;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
 using Microsoft.SharePoint;
+using SourceCode.CustomActions;
 using SourceCode.SharePointWorkflowServices2005.ConfigObject;
 using SourceCode.SharePointWorkflowServicesWebObject;
 using Xunit;
 
 public class WebObjectTests
 {
-    // A wizard panel as the custom actions are (005's K2StartProcess is one, not built yet).
+    // A wizard panel that opens UCBase's protected helpers to the tests.
     class StartPanel : UCBase
     {
         public List<string> Log = new List<string>();
         public StartPanel()
         {
-            Controls.Add(new Label { ID = "lblNotes", Text = "Notes" });
-            MoveNext += p => Log.Add("next:" + p);
             SaveState += d => Log.Add("save:" + (d == ucCWFData));
         }
-        public void Next() { MoveNextPage(); }
-        public void Save() { SaveTheState(); }
         public string SubFolders() { return GetSubFoldersOnly(); }
         public string ReturnUrl() { return GetReturnURL(); }
         public void AddItems(CWFData d) { AddContextItems(d); }
@@ -59,28 +57,44 @@ public class WebObjectTests
         return sw.ToString();
     }
 
+    // A page that renders a panel's buttons and boxes outside a form.
+    class FormlessPage : Page { public override void VerifyRenderingInServerForm(Control control) { } }
+
     [Fact]
     public void PanelLife()
     {
-        var page = new Page();
+        var page = new FormlessPage { EnableEventValidation = false };
         var holder = new PlaceHolder();
         page.Controls.Add(holder);
-        var panel = new StartPanel { ID = "K2StartProcess1", ucCWFData = new CWFData { ucPage = "pnlSummary" } };
+        var panel = new K2StartProcess { ID = "K2StartProcess1", ucCWFData = new CWFData() };
+        panel.ucCWFData.myState["BackPanel"] = "pnlSummary";
+        // The controls that the panel's markup makes.
+        foreach (var f in typeof(K2StartProcess).GetFields(BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.DeclaredOnly))
+        {
+            var c = (Control)Activator.CreateInstance(f.FieldType);
+            c.ID = f.Name;
+            f.SetValue(panel, c);
+            panel.Controls.Add(c);
+        }
         holder.Controls.Add(panel);
-
-        var preRender = typeof(Control).GetMethod("OnPreRender", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
-        preRender.Invoke(panel, new object[] { EventArgs.Empty }); // no InitPageTitle handler: fine
+        var log = new List<string>();
+        panel.MoveNext += p => log.Add("next:" + p);
+        panel.SaveState += d => log.Add("save:" + (d == panel.ucCWFData));
+        Action<string> step = name => typeof(K2StartProcess).GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(panel, new object[] { EventArgs.Empty });
+        step("OnInit");
+        step("OnLoad");
+        step("OnPreRender"); // no InitPageTitle handler: fine
         string title = null;
         panel.InitPageTitle += t => title = t;
-        preRender.Invoke(panel, new object[] { EventArgs.Empty });
+        step("OnPreRender");
         Assert.Equal("lblK2StartProcess_PageTitle", title);
 
-        panel.Next();
-        panel.Save();
-        Assert.Equal(new[] { "next:pnlSummary", "save:True" }, panel.Log);
+        ((IPostBackEventHandler)panel.FindControl("btnCancel")).RaisePostBackEvent("");
+        typeof(UCBase).GetMethod("SaveTheState", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(panel, null);
+        Assert.Equal(new[] { "next:pnlSummary", "save:True" }, log);
         Assert.False(panel.EnableViewState);
 
-        Assert.Contains("Notes", Render(panel));
+        Assert.Contains(">Note<", Render(panel));
         holder.Visible = false;
         Assert.Equal("", Render(panel));
     }
