@@ -2,8 +2,7 @@
 ' domains, users and groups, their permissions, the worklist, the admin users and exports. Tables:
 '   <Domains UserManager="ADS"><Domain Name= Path=/></Domains>
 '   <Users><User Name= Description= Email= Path=/></Users>, <Groups><Group Name= Description= Path=/></Groups>
-'   <UserPermissions><Permission UserName= ProcSetID= ProcessName= ProcessFullName= Admin= Start= View= ViewPart= ServerEvent=/>
-'   <GroupPermissions> likewise with GroupName=
+'   the permissions of users and groups are the process catalogue's ProcSetPermissions
 '   <Worklist><Item ID= ProcName= ActivityName= EventName= Folio= StartDate= Destination= Status=/></Worklist>
 '   <AdminUsers><AdminUser Name= Admin= Export=/></AdminUsers>
 '   <Exports><Export Xml=><File Name= Date= Bytes=(base64)/></Export></Exports> (kept as they arrive)
@@ -49,11 +48,11 @@ Namespace WorkflowServer
         End Sub
 
         Private Sub GetUserPermissions(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
-            AddPermissions(Items("UserPermissions/Permission"), "UserName", Request.GetString(), Reply)
+            WritePermissions(Reply, Named(Items("ProcSetPermissions/Permission"), "UserName", Request.GetString()))
         End Sub
 
         Private Sub GetGroupPermissions(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
-            AddPermissions(Items("GroupPermissions/Permission"), "GroupName", Request.GetString(), Reply)
+            WritePermissions(Reply, Named(Items("ProcSetPermissions/Permission"), "GroupName", Request.GetString()))
         End Sub
 
         ' Destination, process, activity, event and folio filters, then the from and to dates (none when not set).
@@ -134,23 +133,10 @@ Namespace WorkflowServer
             Return list
         End Function
 
-        ' The permission records of one user or group; the ServerEvent flag goes along from version 2.
-        Private Shared Sub AddPermissions(ByVal Permissions As List(Of XmlElement), ByVal Attribute As String, ByVal Name As String, ByVal Reply As ArchiveX)
-            Permissions = Permissions.FindAll(Function(p) String.Equals(p.GetAttribute(Attribute), Name, StringComparison.OrdinalIgnoreCase))
-            Reply.AddInt32(Permissions.Count)
-            For Each p As XmlElement In Permissions
-                Reply.AddInt32(CInt(Int(p, "ProcSetID")))
-                Reply.AddString(p.GetAttribute("ProcessName"))
-                Reply.AddString(p.GetAttribute("ProcessFullName"))
-                Reply.AddString(p.GetAttribute("UserName"))
-                Reply.AddString(p.GetAttribute("GroupName"))
-                Reply.AddBool(Bool(p, "Admin"))
-                Reply.AddBool(Bool(p, "Start"))
-                Reply.AddBool(Bool(p, "View"))
-                Reply.AddBool(Bool(p, "ViewPart"))
-                If Reply.Version >= 2 Then Reply.AddBool(Bool(p, "ServerEvent"))
-            Next
-        End Sub
+        ' The permission records of one user or group (ProcSetPermissions, kept with the process catalogue).
+        Private Shared Function Named(ByVal Permissions As List(Of XmlElement), ByVal Attribute As String, ByVal Name As String) As List(Of XmlElement)
+            Return Permissions.FindAll(Function(p) String.Equals(p.GetAttribute(Attribute), Name, StringComparison.OrdinalIgnoreCase))
+        End Function
 
         Private Function WorklistItem(ByVal ID As Integer) As XmlElement
             Dim item As XmlElement = Items("Worklist/Item").Find(Function(i) Int(i, "ID") = ID)

@@ -10,9 +10,9 @@ Public Class K2ManagerDirectoryTests
         "<User Name='DEMO\Bob' Description='Clerk' Email='bob@demo.test' Path='LDAP://DC=demo'/>" & _
         "<User Name='SALES\Cy' Description='Manager' Email='cy@sales.test' Path='LDAP://DC=sales'/></Users>" & _
         "<Groups><Group Name='DEMO\Staff' Description='All staff' Path='LDAP://DC=demo'/><Group Name='SALES\Team' Description='Sales' Path='LDAP://DC=sales'/></Groups>" & _
-        "<UserPermissions><Permission UserName='DEMO\Ann' ProcSetID='3' ProcessName='Leave' ProcessFullName='HR\Leave' Admin='true' Start='true' View='false' ViewPart='true' ServerEvent='true'/>" & _
-        "<Permission UserName='DEMO\Bob' ProcSetID='4' ProcessName='Order' ProcessFullName='Sales\Order' Start='true'/></UserPermissions>" & _
-        "<GroupPermissions><Permission GroupName='DEMO\Staff' ProcSetID='3' ProcessName='Leave' ProcessFullName='HR\Leave' View='true'/></GroupPermissions>" & _
+        "<ProcSets><ProcSet ID='3' Name='Leave' Folder='HR'/><ProcSet ID='4' Name='Order' Folder='Sales'/></ProcSets>" & _
+        "<ProcSetPermissions><Permission UserName='DEMO\Ann' ProcSetID='3' Admin='true' Start='true' View='false' ViewPart='true' ServerEvent='true'/>" & _
+        "<Permission UserName='DEMO\Bob' ProcSetID='4' Start='true'/><Permission GroupName='DEMO\Staff' ProcSetID='3' View='true'/></ProcSetPermissions>" & _
         "<Worklist><Item ID='1' ProcName='Leave' ActivityName='Approve' EventName='Decide' Folio='Leave Ann' StartDate='2024-03-01T09:00:00' Destination='DEMO\Bob' Status='2'/>" & _
         "<Item ID='2' ProcName='Order' ActivityName='Check' EventName='Review' Folio='Order 17' StartDate='2024-03-10T09:00:00' Destination='SALES\Cy' Status='1'/></Worklist>"
 
