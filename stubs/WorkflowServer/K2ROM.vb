@@ -26,9 +26,7 @@ Namespace SourceCode.K2ROM
         Public Function ViewProcessInstance(ByVal ProcInstID As Long) As String
             If m_Host Is Nothing Then Throw New Exception("The connection is not open.")
             SyncLock m_Host
-                Dim instances As List(Of XmlElement) = m_Host.Items("Instances/Instance[@ID='" & ProcInstID & "']")
-                If instances.Count = 0 Then Throw New Exception("The process instance " & ProcInstID & " does not exist.")
-                Dim instance As XmlElement = instances(0)
+                Dim instance As XmlElement = m_Host.ExistingItem("Instances/Instance", ProcInstID, "process instance")
                 Dim name As String = If(instance.GetAttribute("Folio").Length > 0, instance.GetAttribute("Folio"), "Process instance " & ProcInstID)
                 Dim activities As XmlNodeList = instance.SelectNodes("Activity")
                 Dim xml As New Text.StringBuilder("<processflow><settings>")

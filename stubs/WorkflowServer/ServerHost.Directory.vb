@@ -75,13 +75,13 @@ Namespace WorkflowServer
         End Sub
 
         Private Sub RedirectWorklistItem(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
-            Dim item As XmlElement = WorklistItem(Request.GetInt32())
+            Dim item As XmlElement = ExistingItem("Worklist/Item", Request.GetInt32(), "worklist item")
             item.SetAttribute("Destination", Request.GetString())
         End Sub
 
         ' A released item is available again.
         Private Sub ReleaseWorklistItem(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
-            WorklistItem(Request.GetInt32()).SetAttribute("Status", "0")
+            ExistingItem("Worklist/Item", Request.GetInt32(), "worklist item").SetAttribute("Status", "0")
         End Sub
 
         Private Sub GetAdminExportUsers(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
@@ -136,12 +136,6 @@ Namespace WorkflowServer
         ' The permission records of one user or group (ProcSetPermissions, kept with the process catalogue).
         Private Shared Function Named(ByVal Permissions As List(Of XmlElement), ByVal Attribute As String, ByVal Name As String) As List(Of XmlElement)
             Return Permissions.FindAll(Function(p) String.Equals(p.GetAttribute(Attribute), Name, StringComparison.OrdinalIgnoreCase))
-        End Function
-
-        Private Function WorklistItem(ByVal ID As Integer) As XmlElement
-            Dim item As XmlElement = Items("Worklist/Item").Find(Function(i) Int(i, "ID") = ID)
-            If item Is Nothing Then Throw New Exception("There is no worklist item " & ID & ".")
-            Return item
         End Function
 
         Private Function AdminUser(ByVal Name As String) As XmlElement

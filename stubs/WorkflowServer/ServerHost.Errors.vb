@@ -207,17 +207,6 @@ Namespace WorkflowServer
             Dim table As XmlElement = Items("StringTables/StringTable").Find(Function(t) t.GetAttribute("Folder") = Folder)
             Return If(table, AddItem(Section("StringTables"), "StringTable", "Folder", Folder))
         End Function
-
-        ' The element with the ID under an XPath, or Nothing.
-        Private Function ItemWithID(ByVal XPath As String, ByVal ID As Long) As XmlElement
-            Return Items(XPath).Find(Function(e) Int(e, "ID") = ID)
-        End Function
-
-        Private Function ExistingItem(ByVal XPath As String, ByVal ID As Long, ByVal What As String) As XmlElement
-            Dim element As XmlElement = ItemWithID(XPath, ID)
-            If element Is Nothing Then Throw New Exception("The server has no " & What & " " & ID & ".")
-            Return element
-        End Function
     End Class
 
 End Namespace

@@ -87,7 +87,7 @@ Namespace WorkflowServer
         Private Sub WritePermissions(ByVal Reply As ArchiveX, ByVal List As List(Of XmlElement))
             Reply.AddInt32(List.Count)
             For Each permission As XmlElement In List
-                Dim procSet As XmlElement = Items("ProcSets/ProcSet[@ID='" & Int(permission, "ProcSetID") & "']")(0)
+                Dim procSet As XmlElement = ExistingItem("ProcSets/ProcSet", Int(permission, "ProcSetID"), "process set")
                 Reply.AddInt32(CInt(Int(procSet, "ID")))
                 Reply.AddString(procSet.GetAttribute("Name"))
                 Reply.AddString(FullNameOf(procSet))
@@ -151,20 +151,20 @@ Namespace WorkflowServer
         End Sub
 
         Private Sub SetInstanceStatus(ByVal ID As Integer, ByVal FromStatus As Short, ByVal ToStatus As Short)
-            Dim instance As XmlElement = InstanceOf(ID)
+            Dim instance As XmlElement = ExistingItem("Instances/Instance", ID, "process instance")
             If Int(instance, "Status") <> FromStatus Then Throw New Exception("Process instance " & ID & " has status " & instance.GetAttribute("Status") & ", not " & FromStatus & ".")
             instance.SetAttribute("Status", CStr(ToStatus))
         End Sub
 
         ' Removes the instance with its activities; the server keeps no other log of it.
         Private Sub RemoveProcessInstance(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
-            Dim instance As XmlElement = InstanceOf(Request.GetInt32())
+            Dim instance As XmlElement = ExistingItem("Instances/Instance", Request.GetInt32(), "process instance")
             instance.ParentNode.RemoveChild(instance)
         End Sub
 
         ' The activities that the instance's process version defines.
         Private Sub GetProcInstActivities(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
-            Dim instance As XmlElement = InstanceOf(Request.GetInt32())
+            Dim instance As XmlElement = ExistingItem("Instances/Instance", Request.GetInt32(), "process instance")
             Dim list As List(Of XmlElement) = Items("Processes/Process[@ID='" & Int(instance, "ProcID") & "']/Activity")
             Reply.AddInt32(list.Count)
             For Each activity As XmlElement In list
@@ -180,7 +180,7 @@ Namespace WorkflowServer
 
         ' Expires the instance's active activities and starts the named one of its version.
         Private Sub GotoActivity(ByVal Request As ArchiveX, ByVal Reply As ArchiveX)
-            Dim instance As XmlElement = InstanceOf(Request.GetInt32())
+            Dim instance As XmlElement = ExistingItem("Instances/Instance", Request.GetInt32(), "process instance")
             Dim name As String = Request.GetString()
             If Not Items("Processes/Process[@ID='" & Int(instance, "ProcID") & "']/Activity").Exists(Function(a) a.GetAttribute("Name") = name) Then
                 Throw New Exception("The process of instance " & Int(instance, "ID") & " has no activity '" & name & "'.")
@@ -198,14 +198,8 @@ Namespace WorkflowServer
         End Function
 
         Private Function ProcSetOf(ByVal ProcID As Long) As XmlElement
-            Dim version As XmlElement = Items("Processes/Process[@ID='" & ProcID & "']")(0)
-            Return Items("ProcSets/ProcSet[@ID='" & Int(version, "ProcSetID") & "']")(0)
-        End Function
-
-        Private Function InstanceOf(ByVal ID As Integer) As XmlElement
-            Dim list As List(Of XmlElement) = Items("Instances/Instance[@ID='" & ID & "']")
-            If list.Count = 0 Then Throw New Exception("Process instance " & ID & " does not exist.")
-            Return list(0)
+            Dim version As XmlElement = ExistingItem("Processes/Process", ProcID, "process")
+            Return ExistingItem("ProcSets/ProcSet", Int(version, "ProcSetID"), "process set")
         End Function
 
         Private Shared Function FullNameOf(ByVal ProcSet As XmlElement) As String

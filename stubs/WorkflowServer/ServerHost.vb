@@ -95,6 +95,18 @@ Namespace WorkflowServer
             Return element
         End Function
 
+        ' The element with the ID under an XPath, or Nothing.
+        Friend Function ItemWithID(ByVal XPath As String, ByVal ID As Long) As XmlElement
+            Return Items(XPath).Find(Function(e) Int(e, "ID") = ID)
+        End Function
+
+        ' The element with the ID under an XPath; a missing one fails the command.
+        Friend Function ExistingItem(ByVal XPath As String, ByVal ID As Long, ByVal What As String) As XmlElement
+            Dim element As XmlElement = ItemWithID(XPath, ID)
+            If element Is Nothing Then Throw New Exception("The server has no " & What & " " & ID & ".")
+            Return element
+        End Function
+
         ' One more than the largest ID attribute among the elements an XPath finds.
         Friend Function NextID(ByVal XPath As String) As Long
             Dim id As Long = 0
