@@ -1431,6 +1431,7 @@ Imports System.Web.Services
                 Next
                 ar.Update()
                 arReturn = Server.CSCClient.Call(ar, CShort(CallApp.ServerCall))
+                Return True
             End If
         Catch ex As Exception
             Throw New Exception(ex.Message)

@@ -136,7 +136,7 @@ Public Class K2ManagerDirectoryTests
         exported.AddReference(Path.Combine(folder, "One.dll"))
         exported.AddReference(Path.Combine(folder, "Two.dll"))
         Assert.Throws(Of FileNotFoundException)(Sub() exported.AddReference(Path.Combine(folder, "Missing.dll")))
-        manager.Export(exported)
+        Assert.True(manager.Export(exported))
 
         Dim kept As Xml.XmlElement = DirectCast(WorkflowServer.ServerHost.Load().Data.SelectSingleNode("Exports/Export"), Xml.XmlElement)
         Assert.Equal("<Export Process='Leave'/>", kept.GetAttribute("Xml"))
