@@ -45,14 +45,16 @@ namespace SourceCode.CustomActions
         }
 
         /// <summary>
-        /// This runs after the click handlers, so they read the posted values first. LoadData then
-        /// resets the server box, the process list and the note on every request.
+        /// This runs after the click handlers, so they read the posted values first. LoadData fills
+        /// the server box, the process list and the note when the panel is shown, not again on its
+        /// own postbacks (Connect, a refused OK); MoveNextPage drops the flag with the view state.
         /// </summary>
         protected override void OnPreRender(EventArgs e)
         {
             base.OnPreRender(e);
             SetupControls();
-            LoadData();
+            if (ViewState["Loaded"] == null) LoadData();
+            ViewState["Loaded"] = true;
         }
 
         private void LoadData()
@@ -158,8 +160,7 @@ namespace SourceCode.CustomActions
                 k2m.Login(txtK2Server.Text, 5252);
                 ProcessSets procs = k2m.GetProcSets();
                 
-                // The list is cleared first so that repeated Connect clicks and prerenders don't
-                // duplicate entries.
+                // The list is cleared first so that repeated Connect clicks don't duplicate entries.
                 ddlProcesses.Items.Clear();
                 foreach (ProcessSet p in procs)
                 {
@@ -196,11 +197,12 @@ namespace SourceCode.CustomActions
         /// <param name="name"></param>
         private void GetProcessFolderAndName(ref string folder, ref string name)
         {
-            // Only the first two segments are used. For example, "Finance\Investors\Fund" gives
-            // folder "Finance" and name "Investors".
-            string[] processFullname = ddlProcesses.SelectedItem.Text.Split('\\');
-            folder = processFullname.GetValue(0).ToString();
-            name = processFullname.GetValue(1).ToString();
+            // The folder is everything before the last backslash. For example,
+            // "Finance\Investors\Fund" gives folder "Finance\Investors" and name "Fund".
+            string processFullname = ddlProcesses.SelectedItem.Text;
+            int last = processFullname.LastIndexOf('\\');
+            folder = processFullname.Substring(0, last);
+            name = processFullname.Substring(last + 1);
         }
         
 

@@ -11,29 +11,31 @@ using System.Text.RegularExpressions;
 using System.Threading;
 using Xunit;
 
-// Serves 005's web application through serve.sh twice: on a server holding process sets, and on one
-// holding sets only in the two folders that the panel leaves out.
+// Serves 005's web application through serve.sh three times: on a server holding process sets, on one
+// holding sets only in the two folders that the panel leaves out, and on one of another name than
+// K2Config.xml's.
 public class CustomActionsSite : IDisposable
 {
-    public readonly string Url, EmptyUrl;
+    public readonly string Url, EmptyUrl, OtherUrl;
     readonly List<Process> servers = new List<Process>();
     readonly string folder = Path.Combine(Path.GetTempPath(), "h005-" + Guid.NewGuid().ToString("N"));
 
     public CustomActionsSite()
     {
         Directory.CreateDirectory(folder);
-        Url = Start("full.xml", "<ProcSet ID='1' Name='Order' Folder='Sales' /><ProcSet ID='2' Name='Leave' Folder='HR' />");
-        EmptyUrl = Start("empty.xml", "");
-        foreach (string url in new[] { Url, EmptyUrl })
+        Url = Start("full.xml", "localhost", "<ProcSet ID='1' Name='Order' Folder='Sales' /><ProcSet ID='2' Name='Leave' Folder='HR' /><ProcSet ID='5' Name='Refund' Folder='Sales\\Returns' />");
+        EmptyUrl = Start("empty.xml", "localhost", "");
+        OtherUrl = Start("other.xml", "wf-prod", "<ProcSet ID='1' Name='Invoice' Folder='Billing' />");
+        foreach (string url in new[] { Url, EmptyUrl, OtherUrl })
             for (int i = 0; ; i++)
                 try { new WebClient().DownloadString(url); break; }
                 catch (WebException) { if (i == 120) throw; Thread.Sleep(500); }
     }
 
-    string Start(string name, string sets)
+    string Start(string name, string server, string sets)
     {
         string data = Path.Combine(folder, name);
-        File.WriteAllText(data, "<WorkflowServer Name='localhost' Port='5252' User='DEMO\\Admin' Admin='true' ClientVersion='4'><ProcSets>" + sets
+        File.WriteAllText(data, "<WorkflowServer Name='" + server + "' Port='5252' User='DEMO\\Admin' Admin='true' ClientVersion='4'><ProcSets>" + sets
             + "<ProcSet ID='3' Name='Notify' Folder='CustomActions' /><ProcSet ID='4' Name='Approve' Folder='SharePoint Workflow Services' /></ProcSets></WorkflowServer>");
         var listener = new TcpListener(IPAddress.Loopback, 0);
         listener.Start();
@@ -82,7 +84,8 @@ public class CustomActionsTests : IClassFixture<CustomActionsSite>
             foreach (Match m in Regex.Matches(Html, "<select name=\"([^\"]+)\"[^>]*>(.*?)</select>", RegexOptions.Singleline))
             {
                 Match o = Regex.Match(m.Groups[2].Value, "<option selected=\"selected\" value=\"([^\"]*)\"");
-                form[m.Groups[1].Value] = (o.Success ? o : Regex.Match(m.Groups[2].Value, "value=\"([^\"]*)\"")).Groups[1].Value;
+                if (!o.Success) o = Regex.Match(m.Groups[2].Value, "value=\"([^\"]*)\"");
+                if (o.Success) form[m.Groups[1].Value] = o.Groups[1].Value;
             }
             for (int i = 0; i < fields.Length; i += 2)
                 form["K2StartProcess1$" + fields[i]] = fields[i + 1];
@@ -116,9 +119,9 @@ public class CustomActionsTests : IClassFixture<CustomActionsSite>
         }
     }
 
-    static string ProcessXml(string folder, string name, string fullName)
+    static string ProcessXml(string folder, string name, string fullName, string server = "localhost")
     {
-        return "<K2ServerName>localhost</K2ServerName>  <Port>5252</Port>  <Folder>" + folder + "</Folder>  <Name>" + name + "</Name>  <FullName>" + fullName + "</FullName>";
+        return "<K2ServerName>" + server + "</K2ServerName>  <Port>5252</Port>  <Folder>" + folder + "</Folder>  <Name>" + name + "</Name>  <FullName>" + fullName + "</FullName>";
     }
 
     static string Row(Browser b) { return Regex.Replace(Assert.Single(b.Actions), "\\s*\r?\n\\s*", "  "); }
@@ -129,16 +132,16 @@ public class CustomActionsTests : IClassFixture<CustomActionsSite>
         var b = new Browser(site.Url);
         Assert.Contains("<h3><span id=\"lblTitle\">lblK2StartProcess_PageTitle</span></h3>", b.Html);
         Assert.Equal("localhost", b.Server);
-        Assert.Equal(new[] { " - Select - ", "Sales\\Order", "HR\\Leave" }, b.Options);
+        Assert.Equal(new[] { " - Select - ", "Sales\\Order", "HR\\Leave", "Sales\\Returns\\Refund" }, b.Options);
         Assert.Empty(b.Actions);
 
-        b.Click("btnOK", "ddlProcesses", "1", "txtUserNote", "Ship it, today!");
+        b.Click("btnOK", "ddlProcesses", "5", "txtUserNote", "Ship it, today!");
         Assert.True(b.Saved);
         Assert.Equal("pnlActions", b.Page);
         Assert.DoesNotContain("K2StartProcess1", b.Html);
         string row = Row(b);
         Assert.StartsWith("<td>Approved</td><td>Start a process</td><td>Stage1</td><td>Ship_x0020_it_x002C__x0020_today_x0021_</td><td>", row);
-        Assert.Contains(ProcessXml("Sales", "Order", "Sales\\Order"), row);
+        Assert.Contains(ProcessXml("Sales\\Returns", "Refund", "Sales\\Returns\\Refund"), row);
 
         Assert.Equal(new[] { "None Found" }, new Browser(site.EmptyUrl).Options);
     }
@@ -167,12 +170,21 @@ public class CustomActionsTests : IClassFixture<CustomActionsSite>
         var b = new Browser(site.Url).Click("btnConnect", "ddlProcesses", "1", "txtK2Server", "LOCALHOST");
         Assert.DoesNotContain("Could not connect", b.Html);
         Assert.Equal("", b.Selected);
-        Assert.Equal(new[] { " - Select - ", "Sales\\Order", "HR\\Leave" }, b.Options);
+        Assert.Equal(new[] { " - Select - ", "Sales\\Order", "HR\\Leave", "Sales\\Returns\\Refund" }, b.Options);
 
         b.Click("btnConnect", "txtK2Server", "nosuch");
         Assert.Contains("Could not connect to the server 'nosuch' on port 5252.", b.Html);
         Assert.False(b.Saved);
         Assert.Equal("K2StartProcess", b.Page);
+
+        // Another server than K2Config.xml's: Connect changes the server, and OK saves it.
+        b = new Browser(site.OtherUrl);
+        Assert.Contains("Could not connect to the server 'localhost' on port 5252.", b.Html);
+        b.Click("btnConnect", "txtK2Server", "wf-prod");
+        Assert.DoesNotContain("Could not connect", b.Html);
+        Assert.Equal("wf-prod", b.Server);
+        Assert.Equal(new[] { " - Select - ", "Billing\\Invoice" }, b.Options);
+        Assert.Contains(ProcessXml("Billing", "Invoice", "Billing\\Invoice", "wf-prod"), Row(b.Click("btnOK", "ddlProcesses", "1")));
     }
 
     [Fact]
@@ -191,11 +203,13 @@ public class CustomActionsTests : IClassFixture<CustomActionsSite>
     [Fact]
     public void BadNote()
     {
-        var b = new Browser(site.Url).Click("btnOK", "ddlProcesses", "1", "txtUserNote", "Café");
+        var b = new Browser(site.Url).Click("btnOK", "txtK2Server", "LOCALHOST", "ddlProcesses", "1", "txtUserNote", "Café");
         Assert.Contains("<script language='javascript'>alert('The Note field holds characters that are not allowed.');</script>", b.Html);
         Assert.False(b.Saved);
         Assert.Equal("K2StartProcess", b.Page);
         Assert.Empty(b.Actions);
+        // What was typed is still there.
+        Assert.Equal(new[] { "LOCALHOST", "Sales\\Order", "Café" }, new[] { b.Server, b.Selected, b.Note });
 
         b.Click("btnOK", "ddlProcesses", "1", "txtUserNote", new string('a', 8001));
         Assert.Contains("alert('The Note field is longer than 8000 characters.')", b.Html);
