@@ -20,7 +20,7 @@ namespace SourceCode.SharePointWorkflowServicesWebObject
 		{
 			Table t = new Table();
 			t.CellSpacing = 0;
-			t.CellSpacing = 0;
+			t.CellPadding = 0;
 			t.BorderWidth = 0;
 			// A null header or one without cells raises the exception below.
 			if(Header != null && Header.Cells.Count > 0)
