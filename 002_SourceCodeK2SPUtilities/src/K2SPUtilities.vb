@@ -268,15 +268,19 @@ Public Class SPSUtilities
                                 Else
                                     k2Con.Open(strServer)
                                 End If
-                                strViewFlowData = k2Con.ViewProcessInstance(ProcInstID)
-                                If strViewFlowData.Trim.Length > 0 Then
-                                    ' EncodeName escapes characters that are not valid in XML
-                                    ' names as _xHHHH_, so readers of this element must
-                                    ' reverse it with XmlConvert.DecodeName.
-                                    xmlItem.InnerText = Xml.XmlConvert.EncodeName(strViewFlowData)
-                                Else
-                                    xmlItem.InnerText = ""
-                                End If
+                                Try
+                                    strViewFlowData = k2Con.ViewProcessInstance(ProcInstID)
+                                    If strViewFlowData.Trim.Length > 0 Then
+                                        ' EncodeName escapes characters that are not valid in XML
+                                        ' names as _xHHHH_, so readers of this element must
+                                        ' reverse it with XmlConvert.DecodeName.
+                                        xmlItem.InnerText = Xml.XmlConvert.EncodeName(strViewFlowData)
+                                    Else
+                                        xmlItem.InnerText = ""
+                                    End If
+                                Finally
+                                    k2Con.Close()
+                                End Try
                                 k2Con = Nothing
                                 k2Server = Nothing
                             Else

@@ -1,6 +1,7 @@
 ' Stand-in for SourceCode.K2ROM, the workflow server's runtime client: Connection opens the server
 ' that the data file names (the same in-process state as WorkflowServer.ServerHost) and gives the
-' view flow of a process instance, in the process-flow XML that the view-flow page loads.
+' view flow of a process instance, in the process-flow XML that the view-flow page loads; the state
+' counts the connections opened and not yet closed (ServerHost.OpenConnections).
 Imports System.Security
 Imports WorkflowServer
 
@@ -19,6 +20,13 @@ Namespace SourceCode.K2ROM
                 Throw New Exception("Could not connect to the server '" & Server & "'.")
             End If
             m_Host = host
+            Threading.Interlocked.Increment(host.OpenConnections)
+        End Sub
+
+        Public Sub Close()
+            If m_Host Is Nothing Then Return
+            Threading.Interlocked.Decrement(m_Host.OpenConnections)
+            m_Host = Nothing
         End Sub
 
         ' One step per activity of the instance, each with one user target and member (the originator)

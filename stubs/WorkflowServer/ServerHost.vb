@@ -11,6 +11,8 @@ Namespace WorkflowServer
     Partial Public Class ServerHost
         Private Shared ReadOnly Hosts As New Dictionary(Of String, ServerHost)
         Private ReadOnly m_Data As New XmlDocument
+        ' The runtime connections (SourceCode.K2ROM.Connection) opened on this state and not closed.
+        Public OpenConnections As Integer
 
         Public Shared Function Load() As ServerHost
             Dim path As String = Environment.GetEnvironmentVariable("WORKFLOW_SERVER_DATA")

@@ -60,6 +60,8 @@ Public Class SPSUtilitiesTests
 
         Assert.Contains("elsewhere", Assert.ThrowsAny(Of Exception)(Sub() Utilities.UpdateDocumentWithView(form.Replace("localhost", "elsewhere"), "A", "7_1", 7, "", "", True, True)).Message)
         Assert.Contains("99", Assert.ThrowsAny(Of Exception)(Sub() Utilities.UpdateDocumentWithView(form, "A", "99_1", 99, "", "", True, True)).Message)
+        ' Every connection opened for the view flow is closed, when the view call fails too.
+        Assert.Equal(0, WorkflowServer.ServerHost.Load().OpenConnections)
     End Sub
 
     <Fact()> Public Sub AttachmentFieldAddsAndUpdatesDocuments()
