@@ -16,6 +16,7 @@ Imports System.Data.SqlClient
 Imports SourceCode.K2Utilities
 Imports SourceCode.K2SPUtilities.K2SpsList
 Imports System.Threading
+Imports System.Security
 
 Public Class Templates
     Implements System.Collections.IEnumerable
@@ -164,12 +165,12 @@ Public Class SPSUtilities
         strWorkSpaceURL &= "/Default.aspx"
 
         StringBuilder.Append("<ListItems>")
-        StringBuilder.Append("<Item Name=""Title"" Description="""">" & strTitle & "</Item>")
-        StringBuilder.Append("<Item Name=""Task Link"" Description=""Task Item"">" & strTaskItemURL & "</Item>")
-        StringBuilder.Append("<Item Name=""Workspace"" Description=""Document Workspace"">" & strWorkSpaceURL & "</Item>")
-        StringBuilder.Append("<Item Name=""K2.net Process"" Description="""">" & strProcessName.Trim & "</Item>")
-        StringBuilder.Append("<Item Name=""K2.net Activity"" Description="""">" & strActivityName.Trim & "</Item>")
-        StringBuilder.Append("<Item Name=""Priority"" Description="""">" & strPriority & "</Item>")
+        StringBuilder.Append("<Item Name=""Title"" Description="""">" & SecurityElement.Escape(strTitle) & "</Item>")
+        StringBuilder.Append("<Item Name=""Task Link"" Description=""Task Item"">" & SecurityElement.Escape(strTaskItemURL) & "</Item>")
+        StringBuilder.Append("<Item Name=""Workspace"" Description=""Document Workspace"">" & SecurityElement.Escape(strWorkSpaceURL) & "</Item>")
+        StringBuilder.Append("<Item Name=""K2.net Process"" Description="""">" & SecurityElement.Escape(strProcessName.Trim) & "</Item>")
+        StringBuilder.Append("<Item Name=""K2.net Activity"" Description="""">" & SecurityElement.Escape(strActivityName.Trim) & "</Item>")
+        StringBuilder.Append("<Item Name=""Priority"" Description="""">" & SecurityElement.Escape(strPriority) & "</Item>")
         ' The user is written as its numeric ID, not a name.
         StringBuilder.Append("<Item Name=""Assigned To"" Description="""">" & IntUserID & "</Item>")
         StringBuilder.Append("</ListItems>")

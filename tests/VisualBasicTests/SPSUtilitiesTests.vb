@@ -26,6 +26,9 @@ Public Class SPSUtilitiesTests
         Assert.Equal(7, task.SelectNodes("ListItems/Item").Count)
         Assert.Equal("http://sps/sites/orders/Default.aspx", Text(task, "ListItems/Item[@Name='Workspace']"))
         Assert.Equal("Order|Approve|12", Text(task, "ListItems/Item[@Name='K2.net Process']") & "|" & Text(task, "ListItems/Item[@Name='K2.net Activity']") & "|" & Text(task, "ListItems/Item[@Name='Assigned To']"))
+        Dim marked As XmlDocument = Load(Utilities.CreateTaskXML("Tom & Jerry <draft>", "http://sps/a&b", "http://sps/tasks?id=1&view=2", "High", 12, "Open", "Orders & Returns", "Approve"))
+        Assert.Equal("Tom & Jerry <draft>|http://sps/tasks?id=1&view=2|http://sps/a&b/Default.aspx|Orders & Returns", String.Join("|", _
+            New String() {"Title", "Task Link", "Workspace", "K2.net Process"}.Select(Function(n) Text(marked, "ListItems/Item[@Name='" & n & "']"))))
         Assert.Equal(vbTab & vbTab & "x = 1" & vbCrLf, Utilities.CodeLineItem("x = 1", 3))
         Assert.Equal("x" & vbCrLf, Utilities.CodeLineItem("x", 1))
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() Utilities.CodeLineItem("x", 0))
