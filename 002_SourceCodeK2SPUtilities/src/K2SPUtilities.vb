@@ -635,16 +635,17 @@ Public Class SPSUtilities
             Dim upCase As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
 
             ' This is a case-insensitive duplicate check on server, site, folder and docname;
-            ' translate only folds the ASCII letters A-Z. filefullurl is not compared.
+            ' translate folds only the ASCII letters A-Z, on both sides, so other letters must
+            ' match exactly. filefullurl is not compared. Each value is quoted by XPathLiteral,
+            ' so an apostrophe in a name does not break the query.
             Dim node As XmlNode = xmlDoc.SelectSingleNode("//document[translate(./server, '" & upCase & "' , '" & _
-                    loCase & "' )='" & Server.ToLower & "' and " & _
+                    loCase & "' )=translate(" & XPathLiteral(Server) & ", '" & upCase & "' , '" & loCase & "' ) and " & _
                     "translate(./site, '" & upCase & "' , '" & _
-                    loCase & "' )='" & Site.ToLower & "' and " & _
+                    loCase & "' )=translate(" & XPathLiteral(Site) & ", '" & upCase & "' , '" & loCase & "' ) and " & _
                     "translate(./folder, '" & upCase & "' , '" & _
-                    loCase & "' )='" & Folder.ToLower & "' and " & _
+                    loCase & "' )=translate(" & XPathLiteral(Folder) & ", '" & upCase & "' , '" & loCase & "' ) and " & _
                     "translate(./docname, '" & upCase & "' , '" & _
-                    loCase & "' )='" & FileName.ToLower & "']")
-            ' Any error in the duplicate check is ignored and the document is added anyway.
+                    loCase & "' )=translate(" & XPathLiteral(FileName) & ", '" & upCase & "' , '" & loCase & "' )]")
             If node IsNot Nothing Then
                 Return xmlDoc.OuterXml
             End If
@@ -703,5 +704,15 @@ Public Class SPSUtilities
         sb.Append("<documentid></documentid>")
         sb.Append("</spsdocuments>")
         Return sb.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Value as an XPath string literal: in apostrophes, in quotes when it holds an apostrophe,
+    ''' or joined with concat when it holds both.
+    ''' </summary>
+    Private Shared Function XPathLiteral(ByVal Value As String) As String
+        If Not Value.Contains("'") Then Return "'" & Value & "'"
+        If Not Value.Contains("""") Then Return """" & Value & """"
+        Return "concat('" & Value.Replace("'", "', ""'"", '") & "')"
     End Function
 End Class

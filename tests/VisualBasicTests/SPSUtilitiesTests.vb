@@ -72,6 +72,8 @@ Public Class SPSUtilitiesTests
         Dim field As String = Utilities.AddAttachmentField(" ", "http://sps/", "/sites/team/", "/Shared Documents/", "/Order 1.xml")
         field = Utilities.AddAttachmentField(field, "http://sps", "sites/team", "Shared Documents", "Order 2.xml")
         Assert.Equal(field, Utilities.AddAttachmentField(field, "HTTP://SPS", "Sites/Team", "shared documents", "ORDER 2.XML"))
+        Dim accented As String = Utilities.AddAttachmentField(field, "http://sps", "sites/team", "Shared Documents", "Übersicht.xml")
+        Assert.Equal(accented, Utilities.AddAttachmentField(accented, "http://sps", "sites/team", "Shared Documents", "Übersicht.xml"))
         Dim documents As XmlDocument = Load(field)
         Assert.Equal("1,2", String.Join(",", documents.SelectNodes("spsdocuments/documents/document/@id").Cast(Of XmlNode)().Select(Function(n) n.Value)))
         Assert.Equal("http://sps|sites/team|Shared Documents|Order 1.xml|http://sps/sites/team/Shared%20Documents/Order%201.xml", _
