@@ -84,7 +84,7 @@ Public Class SPSUtilities
     ''' <summary>
     ''' The cache holds credentials for one server URL at a time, compared trimmed and
     ''' case-insensitively. Asking for a different URL rebuilds it. A value set through the
-    ''' setter is served until a different URL is requested.
+    ''' setter is cached for the setter's URL.
     ''' </summary>
     Public Property [Credentials](ByVal ServerURL As String) As CredentialCache
         Get
@@ -96,6 +96,7 @@ Public Class SPSUtilities
             Return mCredentials
         End Get
         Set(ByVal Value As CredentialCache)
+            CurrentServerURL = ServerURL
             mCredentials = Value
         End Set
     End Property
