@@ -9,6 +9,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 	
 		public ActionsCollection()
 		{
+			rootName = "Actions";
 		}
 
 		/// <summary>

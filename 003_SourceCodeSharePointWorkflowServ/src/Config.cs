@@ -6,6 +6,7 @@ using System.Reflection;
 using Soap = System.Runtime.Serialization.Formatters.Soap;
 using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters;
+using System.Security;
 
 namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 {
@@ -94,7 +95,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 
 		public static Config createObject(string XML)
 		{
-			byte[] byteArray = System.Text.Encoding.ASCII.GetBytes(XML); 
+			byte[] byteArray = System.Text.Encoding.UTF8.GetBytes(XML); 
 			MemoryStream xmlData = new MemoryStream(byteArray);
 
 			Config thisConfig = null;
@@ -136,7 +137,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 				ms = new MemoryStream();				
 				formatter.Serialize(ms,this);				
 				Byte[] buffer = ms.ToArray();
-				result =System.Text.Encoding.ASCII.GetString(buffer); 
+				result =System.Text.Encoding.UTF8.GetString(buffer); 
 			}
 			catch (Exception e)
 			{
@@ -194,7 +195,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 				retValue = retValue+"<processuserviewxml>";
 				
 				retValue = retValue+"<settings>";
-				retValue = retValue+"<name>"+Settings.Title+"</name>";
+				retValue = retValue+"<name>"+SecurityElement.Escape(Settings.Title)+"</name>";
 				retValue = retValue+"<completed>Calculate</completed>";
 				retValue = retValue+"<escalated>0</escalated>";	
 				retValue = retValue+"<escalatedtimestamp></escalatedtimestamp>";	
@@ -204,10 +205,10 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 				foreach(Stage currentStage in Stages)
 				{
 					//stage
-					retValue = retValue+"<step number=\""+currentStage.Number+"\" name=\""+currentStage.Title+"\" description=\""+currentStage.Description+"\" escalated=\"0\" escalatedtimestamp=\"\">";
+					retValue = retValue+"<step number=\""+currentStage.Number+"\" name=\""+SecurityElement.Escape(currentStage.Title)+"\" description=\""+SecurityElement.Escape(currentStage.Description)+"\" escalated=\"0\" escalatedtimestamp=\"\">";
 
 					retValue = retValue+"<hiddenproperties>";
-					retValue = retValue+"<property name=\"Type\">"+currentStage.Type+"</property>";
+					retValue = retValue+"<property name=\"Type\">"+SecurityElement.Escape(currentStage.Type)+"</property>";
 					retValue = retValue+"</hiddenproperties>";
 
 					string endTargetTags = "";
@@ -223,19 +224,19 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 								{
 									case("user"):
 										//user
-										retValue = retValue+"<target name=\"\" type=\"user\" description=\""+currentDestObject.Instruction+"\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
+										retValue = retValue+"<target name=\"\" type=\"user\" description=\""+SecurityElement.Escape(currentDestObject.Instruction)+"\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
 										retValue = retValue+"<hiddenproperties>";
 										retValue = retValue+"<property name=\"Escalation\">"+currentDestObject.Escalation.getXML()+"</property>";
 										retValue = retValue+"</hiddenproperties>";
 										retValue = retValue+"<members>"; 
-										retValue = retValue+"<member name=\""+currentDestObject.Name+"\" status=\"pending\" action=\"none\" comments=\"\" description=\""+currentDestObject.Instruction+"\" statuschanged=\"\" actionchanged=\"\" commentschanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
+										retValue = retValue+"<member name=\""+SecurityElement.Escape(currentDestObject.Name)+"\" status=\"pending\" action=\"none\" comments=\"\" description=\""+SecurityElement.Escape(currentDestObject.Instruction)+"\" statuschanged=\"\" actionchanged=\"\" commentschanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
 										retValue = retValue+"<hiddenproperties>";
-										retValue = retValue+"<property name=\"EmailNotify\">"+currentDestObject.emailNotify+"</property>";
-										retValue = retValue+"<property name=\"ADName\">"+currentDestObject.ADName+"</property>";
-										retValue = retValue+"<property name=\"Email\">"+currentDestObject.email+"</property>";
-										retValue = retValue+"<property name=\"ID\">"+currentDestObject.ID+"</property>";
+										retValue = retValue+"<property name=\"EmailNotify\">"+SecurityElement.Escape(currentDestObject.emailNotify)+"</property>";
+										retValue = retValue+"<property name=\"ADName\">"+SecurityElement.Escape(currentDestObject.ADName)+"</property>";
+										retValue = retValue+"<property name=\"Email\">"+SecurityElement.Escape(currentDestObject.email)+"</property>";
+										retValue = retValue+"<property name=\"ID\">"+SecurityElement.Escape(currentDestObject.ID)+"</property>";
 										retValue = retValue+"<property name=\"Order\">"+currentDestObject.Order+"</property>";
-										retValue = retValue+"<property name=\"CN\">"+currentDestObject.CN+"</property>";
+										retValue = retValue+"<property name=\"CN\">"+SecurityElement.Escape(currentDestObject.CN)+"</property>";
 										retValue = retValue+"</hiddenproperties>";
 										retValue = retValue+"<targets></targets>";
 										retValue = retValue+"</member>";
@@ -243,14 +244,14 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 										break;
 									case "group":
 										//group
-										retValue = retValue+"<target name=\"" + currentDestObject.Name + "\" type=\"group\" description=\"" + currentDestObject.Instruction + "\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
+										retValue = retValue+"<target name=\"" + SecurityElement.Escape(currentDestObject.Name) + "\" type=\"group\" description=\"" + SecurityElement.Escape(currentDestObject.Instruction) + "\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
 										retValue = retValue+"<hiddenproperties>";
-										retValue = retValue+"<property name=\"EmailNotify\">"+currentDestObject.emailNotify+"</property>";
-										retValue = retValue+"<property name=\"ADName\">"+currentDestObject.ADName+"</property>";
-										retValue = retValue+"<property name=\"Email\">"+currentDestObject.email+"</property>";
-										retValue = retValue+"<property name=\"ID\">"+currentDestObject.ID+"</property>";
+										retValue = retValue+"<property name=\"EmailNotify\">"+SecurityElement.Escape(currentDestObject.emailNotify)+"</property>";
+										retValue = retValue+"<property name=\"ADName\">"+SecurityElement.Escape(currentDestObject.ADName)+"</property>";
+										retValue = retValue+"<property name=\"Email\">"+SecurityElement.Escape(currentDestObject.email)+"</property>";
+										retValue = retValue+"<property name=\"ID\">"+SecurityElement.Escape(currentDestObject.ID)+"</property>";
 										retValue = retValue+"<property name=\"Order\">"+currentDestObject.Order+"</property>";
-										retValue = retValue+"<property name=\"CN\">"+currentDestObject.CN+"</property>";
+										retValue = retValue+"<property name=\"CN\">"+SecurityElement.Escape(currentDestObject.CN)+"</property>";
 										retValue = retValue+"<property name=\"Escalation\">"+currentDestObject.Escalation.getXML()+"</property>";
 										retValue = retValue+"</hiddenproperties>";
 										retValue = retValue+"<members></members>";
@@ -273,19 +274,19 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 								{
 									case("user"):
 										//user
-										retValue = retValue+"<target name=\"\" type=\"user\" description=\""+currentDestObject.Instruction+"\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
+										retValue = retValue+"<target name=\"\" type=\"user\" description=\""+SecurityElement.Escape(currentDestObject.Instruction)+"\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
 										retValue = retValue+"<hiddenproperties>";
 										retValue = retValue+"<property name=\"Escalation\">"+currentDestObject.Escalation.getXML()+"</property>";
 										retValue = retValue+"</hiddenproperties>";
 										retValue = retValue+"<members>"; 
-										retValue = retValue+"<member name=\""+currentDestObject.Name+"\" status=\"pending\" action=\"none\" comments=\"\" description=\""+currentDestObject.Instruction+"\" statuschanged=\"\" actionchanged=\"\" commentschanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
+										retValue = retValue+"<member name=\""+SecurityElement.Escape(currentDestObject.Name)+"\" status=\"pending\" action=\"none\" comments=\"\" description=\""+SecurityElement.Escape(currentDestObject.Instruction)+"\" statuschanged=\"\" actionchanged=\"\" commentschanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
 										retValue = retValue+"<hiddenproperties>";
-										retValue = retValue+"<property name=\"EmailNotify\">"+currentDestObject.emailNotify+"</property>";
-										retValue = retValue+"<property name=\"ADName\">"+currentDestObject.ADName+"</property>";
-										retValue = retValue+"<property name=\"Email\">"+currentDestObject.email+"</property>";
-										retValue = retValue+"<property name=\"ID\">"+currentDestObject.ID+"</property>";
+										retValue = retValue+"<property name=\"EmailNotify\">"+SecurityElement.Escape(currentDestObject.emailNotify)+"</property>";
+										retValue = retValue+"<property name=\"ADName\">"+SecurityElement.Escape(currentDestObject.ADName)+"</property>";
+										retValue = retValue+"<property name=\"Email\">"+SecurityElement.Escape(currentDestObject.email)+"</property>";
+										retValue = retValue+"<property name=\"ID\">"+SecurityElement.Escape(currentDestObject.ID)+"</property>";
 										retValue = retValue+"<property name=\"Order\">"+currentDestObject.Order+"</property>";
-										retValue = retValue+"<property name=\"CN\">"+currentDestObject.CN+"</property>";
+										retValue = retValue+"<property name=\"CN\">"+SecurityElement.Escape(currentDestObject.CN)+"</property>";
 										retValue = retValue+"</hiddenproperties>";
 										retValue = retValue+"<targets></targets>";
 										retValue = retValue+"</member>";
@@ -293,14 +294,14 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 										break;
 									case("group"):
 										//group
-										retValue = retValue+"<target name=\""+currentDestObject.Name+"\" type=\"group\" description=\""+currentDestObject.Instruction+"\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
+										retValue = retValue+"<target name=\""+SecurityElement.Escape(currentDestObject.Name)+"\" type=\"group\" description=\""+SecurityElement.Escape(currentDestObject.Instruction)+"\" status=\"pending\" action=\"none\" statuschanged=\"\" actionchanged=\"\" escalated=\"0\" escalatedtimestamp=\"\">";
 										retValue = retValue+"<hiddenproperties>";
-										retValue = retValue+"<property name=\"EmailNotify\">"+currentDestObject.emailNotify+"</property>";
-										retValue = retValue+"<property name=\"ADName\">"+currentDestObject.ADName+"</property>";
-										retValue = retValue+"<property name=\"Email\">"+currentDestObject.email+"</property>";
-										retValue = retValue+"<property name=\"ID\">"+currentDestObject.ID+"</property>";
+										retValue = retValue+"<property name=\"EmailNotify\">"+SecurityElement.Escape(currentDestObject.emailNotify)+"</property>";
+										retValue = retValue+"<property name=\"ADName\">"+SecurityElement.Escape(currentDestObject.ADName)+"</property>";
+										retValue = retValue+"<property name=\"Email\">"+SecurityElement.Escape(currentDestObject.email)+"</property>";
+										retValue = retValue+"<property name=\"ID\">"+SecurityElement.Escape(currentDestObject.ID)+"</property>";
 										retValue = retValue+"<property name=\"Order\">"+currentDestObject.Order+"</property>";
-										retValue = retValue+"<property name=\"CN\">"+currentDestObject.CN+"</property>";
+										retValue = retValue+"<property name=\"CN\">"+SecurityElement.Escape(currentDestObject.CN)+"</property>";
 										retValue = retValue+"<property name=\"Escalation\">"+currentDestObject.Escalation.getXML()+"</property>";
 										retValue = retValue+"</hiddenproperties>";
 										retValue = retValue+"<members></members>";

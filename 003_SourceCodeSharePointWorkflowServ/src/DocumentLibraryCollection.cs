@@ -26,7 +26,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 		/// Remove a document library from the collection
 		/// </summary>
 		/// <param name="index"></param>
-		private void Remove(int index)
+		public new void Remove(int index)
 		{
 			if(index > Count-1 || index < 0)
 			{

@@ -3,7 +3,7 @@ using System;
 namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 {
 	 [Serializable] 
-	public class Report : ISortableObject
+	public class Report : IConfigurableWorkflow, ISortableObject
 	{
 		public string Name;
 		public string Description;
@@ -14,6 +14,15 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 		{	
 
 		}
+
+		#region Serialized XML Generators
+
+		public string getXML()
+		{
+			return getXMLHelper.getXMLusingReflection(this);
+		}
+
+		#endregion
 
 		#region Implementation of ISortableObject
 		public int getOrder()
@@ -27,7 +36,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 
 		public string UniqueID()
 		{
-			return null;
+			return Name;
 		}
 		#endregion
 	}

@@ -6,6 +6,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 	{
 		public ReportsCollection()
 		{
+			rootName = "Reports";
 		}
 
 		/// <summary>

@@ -1,5 +1,6 @@
 using System;
 using System.Text;
+using System.Security;
 
 namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 {
@@ -34,13 +35,13 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 					sb.Append(Number);
 				sb.Append("</Number>");
 				sb.Append("<Type>");
-					sb.Append(Type);
+					sb.Append(SecurityElement.Escape(Type));
 				sb.Append("</Type>");
 				sb.Append("<Title>");
-					sb.Append(Title);
+					sb.Append(SecurityElement.Escape(Title));
 				sb.Append("</Title>");
 				sb.Append("<Description>");
-					sb.Append(Description);
+					sb.Append(SecurityElement.Escape(Description));
 				sb.Append("</Description>");
 				
 				sb.Append(DestinationObjects.getXML());

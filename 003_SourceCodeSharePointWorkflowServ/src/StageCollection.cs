@@ -7,6 +7,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 	{
 		public StageCollection() :base()
 		{
+			this.rootName = "Stages";
 		}
 
 		public StageCollection(string type) : base()

@@ -3,6 +3,8 @@ using System.Text;
 using System.Reflection;
 using System.Xml.Serialization;
 using System.IO;
+using System.Security;
+using System.Xml;
 
 namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 {
@@ -19,7 +21,12 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 			{
 				XmlSerializer xmlSerializer = new XmlSerializer(type);
 				StringWriter sw = new StringWriter();
-				xmlSerializer.Serialize(sw, theClass);
+				XmlWriterSettings settings = new XmlWriterSettings();
+				settings.OmitXmlDeclaration = true;
+				settings.Indent = true;
+				XmlWriter writer = XmlWriter.Create(sw, settings);
+				xmlSerializer.Serialize(writer, theClass);
+				writer.Close();
 				xmlizedString = sw.ToString();
 			}
 			catch
@@ -68,9 +75,13 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 				sb.Append(">");	
 
 				object result = objThis.GetType().GetField(info.Name).GetValue(objThis);		
-				if(result != null)
+				if(result is IConfigurableWorkflow)
 				{
-					sb.Append(result.ToString()); //the actual fieldValue object
+					sb.Append(((IConfigurableWorkflow)result).getXML()); //a nested object writes its own XML
+				}
+				else if(result != null)
+				{
+					sb.Append(SecurityElement.Escape(result.ToString())); //the actual fieldValue object
 				}
 
 				sb.Append("</");

@@ -240,7 +240,62 @@ public class ConfigObjectTests
 
         Assert.Same(Assert.Single(libs), libs.Item("SourceSPS"));
         Assert.Null(libs.Item("Publish"));
-        Assert.StartsWith("<PublishLocations><?xml", libs.getXML());
+        Assert.Equal("SourceSPS", Load(libs.getXML()).SelectSingleNode("/PublishLocations/DocumentLibrary/Type").InnerText);
+        libs.Remove(0);
+        Assert.Empty(libs);
+    }
+
+    [Fact]
+    public void CollectionsWriteTheirRootAndItems()
+    {
+        Assert.Equal("<Stages></Stages>", new StageCollection().getXML());
+
+        ReportsCollection reports = new ReportsCollection();
+        Report a = new Report(); a.Name = "Open";
+        Report b = new Report(); b.Name = "Late";
+        reports.Add(a); reports.Add(b);
+        Assert.Equal(2, Load(reports.getXML()).SelectNodes("/Reports/Report/Name").Count);
+    }
+
+    [Fact]
+    public void XmlKeepsMarkupCharactersAndEscalations()
+    {
+        Config c = TwoStageConfig();
+        c.Settings.Title = "R&D <new>";
+        Stage legal = c.Stages.Item(0);
+        legal.Title = "Q&A"; legal.Description = "\"fast\" & <safe>";
+        DestObject alice = (DestObject)((IList)legal.DestinationObjects)[0];
+        alice.Name = "Smith & Co"; alice.Instruction = "a < b";
+        alice.Escalation.EscalationMessage = "Late & <urgent>";
+        c.Stages.Item(1).Escalation.EscalationName = "<Boss>";
+        c.ApprovalActions.Item(0).SerializedXML = new DocumentLibrary("Publish").getXML();
+
+        XmlDocument doc = Load(c.getXML());
+        Assert.Equal("R&D <new>", doc.SelectSingleNode("/Configuration/cSetting/Title").InnerText);
+        Assert.Equal("2", doc.SelectSingleNode("/Configuration/cSetting/Escalation/Escalation/Days").InnerText);
+        Assert.Equal("SourceSPS", doc.SelectSingleNode("/Configuration/DocumentLibrary/Type").InnerText);
+        Assert.Equal("Q&A", doc.SelectSingleNode("//Stage/Title").InnerText);
+        Assert.Equal("\"fast\" & <safe>", doc.SelectSingleNode("//Stage/Description").InnerText);
+        Assert.Equal("Late & <urgent>", doc.SelectSingleNode("//DestObject/Escalation/Escalation/EscalationMessage").InnerText);
+        Assert.Equal("<Boss>", Escalation.createFromXML(c.Stages.Item(1).Escalation.getXML()).EscalationName);
+        Assert.Equal("Publish", DocumentLibrary.GetDocumentLibrary(doc.SelectSingleNode("//SerializedXML").InnerText).Type);
+
+        XmlNode step = Load(c.ProcessUserViewXML).SelectSingleNode("//step");
+        Assert.Equal("Q&A", step.Attributes["name"].Value);
+        Assert.Equal("\"fast\" & <safe>", step.Attributes["description"].Value);
+        Assert.Equal("Smith & Co", step.SelectSingleNode("targets/target/members/member/@name").Value);
+        Assert.Equal("a < b", step.SelectSingleNode("targets/target/@description").Value);
+    }
+
+    [Fact]
+    public void SoapKeepsNonAsciiLetters()
+    {
+        Config c = TwoStageConfig();
+        c.Settings.Title = "Café Zürich";
+        string soap = c.getSerializedXML();
+
+        Assert.Contains("Café Zürich", soap);
+        Assert.Equal("Café Zürich", Config.createObject(soap).Settings.Title);
     }
 
     [Fact]
