@@ -8,6 +8,7 @@ using System.IO;
 using System.Threading;
 using System.Xml;
 using System.Xml.Serialization;
+using System.Security;
 using System.Security.Principal;
 using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Soap;
@@ -25,7 +26,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 	{
 		public static Member CreateObject(string XML)
 		{
-			byte[] byteArray = System.Text.Encoding.ASCII.GetBytes(XML);
+			byte[] byteArray = System.Text.Encoding.UTF8.GetBytes(XML);
 			MemoryStream memoryStream=null;
 			Member member=null;
 			try
@@ -33,6 +34,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				memoryStream = new MemoryStream(byteArray);				
 				SoapFormatter soapFormatter = new SoapFormatter();
 				soapFormatter.SurrogateSelector = DateTimeSurrogate.Selector();
+				soapFormatter.Binder = new SoapTypeBinder();
 				object obj = soapFormatter.Deserialize(memoryStream);								
 				member = (Member) obj;
 			}
@@ -57,7 +59,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				memoryStream = new MemoryStream();
 				soapFormatter.Serialize(memoryStream,this);
 				byte[] byteArray = memoryStream.ToArray();			
-				xmlString = System.Text.Encoding.ASCII.GetString(byteArray);							
+				xmlString = System.Text.Encoding.UTF8.GetString(byteArray);							
 			}
 			catch (Exception ex)
 			{							
@@ -335,7 +337,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			{
 				rtnValue = TemplateHelper.ReplaceBlock("ESCALATED BLOCK", "", rtnValue);			
 			}
-			rtnValue = rtnValue.Replace("[*MEMBERICONID*]", "img" + vGuid).Replace("[*MEMBERFORWARDINGCONTROLNAME*]", "for" + vGuid).Replace("[*MEMBERNAME*]", mName).Replace("[*MEMBERINSTRUCTIONS*]", XmlConvert.DecodeName(mDescription)).Replace("[*MEMBERCOMMENTS*]", XmlConvert.DecodeName(mComments)).Replace("[*TOOLTIP_DETAILS*]", RM.GetString("s_TOOLTIP_DETAILS_USER", CI));
+			rtnValue = rtnValue.Replace("[*MEMBERICONID*]", "img" + vGuid).Replace("[*MEMBERFORWARDINGCONTROLNAME*]", "for" + vGuid).Replace("[*MEMBERNAME*]", SecurityElement.Escape(mName)).Replace("[*MEMBERINSTRUCTIONS*]", SecurityElement.Escape(XmlConvert.DecodeName(mDescription))).Replace("[*MEMBERCOMMENTS*]", SecurityElement.Escape(XmlConvert.DecodeName(mComments))).Replace("[*TOOLTIP_DETAILS*]", RM.GetString("s_TOOLTIP_DETAILS_USER", CI));
 
 			/****** BLOCK 2 *****/												
 			kk = rtnValue.IndexOf("[*BLOCK BEGIN 2*]");
@@ -346,7 +348,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			foreach(StringStringEntry sse in mVisibleProperties)
 			{				
 				i++;
-				blockValue += blockname.Replace("[*VISIBLEPROPERTIESNAME*]", sse.Key).Replace("[*VISIBLEPROPERTIESVALUE*]", sse.Value );
+				blockValue += blockname.Replace("[*VISIBLEPROPERTIESNAME*]", SecurityElement.Escape(sse.Key)).Replace("[*VISIBLEPROPERTIESVALUE*]", SecurityElement.Escape(sse.Value));
 			}
 			rtnValue = rtnValue.Replace("[*BLOCK BEGIN 2*]" + blockname + "[*BLOCK END 2*]", blockValue);			
 
@@ -433,17 +435,17 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		public string ToXML()
 		{
 			string rtnValue = "";
-			rtnValue += "<member name=\"" + mName + "\" status=\"" + mStatus.ToString() + "\" comments=\"" + XmlConvert.DecodeName(mComments) + "\"" + " description=\"" + XmlConvert.DecodeName(mDescription) + "\"" + " action=\"" + mAction.ToString() + "\"" + " actionchanged=\"" + mActionChanged.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat) +  "\"" + " statuschanged=\"" + mStatusChanged.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat) + "\"" + " commentschanged=\"" + mCommentsChanged.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat) + "\"" + " escalated=\"" + mEscalated.ToString() + "\"" + " escalatedtimestamp=\"" + mEscalatedTimeStamp.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat) +  "\">";
+			rtnValue += "<member name=\"" + SecurityElement.Escape(mName) + "\" status=\"" + mStatus.ToString() + "\" comments=\"" + SecurityElement.Escape(XmlConvert.DecodeName(mComments)) + "\"" + " description=\"" + SecurityElement.Escape(XmlConvert.DecodeName(mDescription)) + "\"" + " action=\"" + mAction.ToString() + "\"" + " actionchanged=\"" + mActionChanged.ToString("s", CultureInfo.InvariantCulture) +  "\"" + " statuschanged=\"" + mStatusChanged.ToString("s", CultureInfo.InvariantCulture) + "\"" + " commentschanged=\"" + mCommentsChanged.ToString("s", CultureInfo.InvariantCulture) + "\"" + " escalated=\"" + mEscalated.ToString() + "\"" + " escalatedtimestamp=\"" + mEscalatedTimeStamp.ToString("s", CultureInfo.InvariantCulture) +  "\">";
 			rtnValue += "<visibleproperties>";
 			foreach(StringStringEntry sse in mVisibleProperties)
 			{
-				rtnValue += "<property name=\"" + sse.Key + "\">" + sse.Value + "</property>";
+				rtnValue += "<property name=\"" + SecurityElement.Escape(sse.Key) + "\">" + SecurityElement.Escape(sse.Value) + "</property>";
 			}
 			rtnValue += "</visibleproperties>";
 			rtnValue += "<hiddenproperties>";
 			foreach(StringStringEntry sse in mHiddenProperties)
 			{
-				rtnValue += "<property name=\"" + sse.Key + "\">" + sse.Value + "</property>";
+				rtnValue += "<property name=\"" + SecurityElement.Escape(sse.Key) + "\">" + SecurityElement.Escape(sse.Value) + "</property>";
 			}
 			rtnValue += "</hiddenproperties>";
 			rtnValue += "<targets>";

@@ -5,6 +5,7 @@ using System.IO;
 using System.Threading;
 using System.Globalization;
 using System.Resources;
+using System.Security;
 using System.Collections;
 using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters;
@@ -97,7 +98,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		public static ProcessFlow CreateObject(string XML) 
 		{
 			// convert the string to a byte stream...
-			byte[] baBuffer = System.Text.Encoding.ASCII.GetBytes(XML);
+			byte[] baBuffer = System.Text.Encoding.UTF8.GetBytes(XML);
 
 			// create memory stream...
 			MemoryStream objMemoryStream = new MemoryStream(baBuffer);
@@ -108,6 +109,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				// format the deserialized object as soap...
 				SoapFormatter objFormatter = new SoapFormatter();
 				objFormatter.SurrogateSelector = DateTimeSurrogate.Selector();
+				objFormatter.Binder = new SoapTypeBinder();
 				object objObject = objFormatter.Deserialize(objMemoryStream);
 
 				// set result...
@@ -162,7 +164,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				objMemoryStream = new MemoryStream();
 				objFormatter.Serialize(objMemoryStream, this);
 				byte[] baBuffer = objMemoryStream.ToArray();
-				strXML = System.Text.Encoding.ASCII.GetString(baBuffer);
+				strXML = System.Text.Encoding.UTF8.GetString(baBuffer);
 			} 
 			catch (Exception objException) 
 			{
@@ -444,7 +446,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			tmpXML = tmpXML + "<settings>";
 
 			// name...
-			tmpXML += "<name>" + this.mName + "</name>";
+			tmpXML += "<name>" + SecurityElement.Escape(this.mName) + "</name>";
 
 			// completed...
 			tmpXML = tmpXML + "<completed>" + mCompleted + "</completed>";
@@ -453,7 +455,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			tmpXML = tmpXML + "<escalated>" + mEscalated.ToString() + "</escalated>";
 
 			// escalated time stamp...
-			tmpXML = tmpXML + "<escalatedtimestamp>" + this.mEscalatedTimeStamp.ToString(System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat) + "</escalatedtimestamp>";
+			tmpXML = tmpXML + "<escalatedtimestamp>" + this.mEscalatedTimeStamp.ToString("s", CultureInfo.InvariantCulture) + "</escalatedtimestamp>";
 
 			tmpXML += "</settings>";
 
@@ -516,11 +518,11 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					i++;
 					if (i > 1) 
 					{
-						strOut2 += strValueBlock.Replace("[*VALUE*]", objProperty + "&nbsp;");
+						strOut2 += strValueBlock.Replace("[*VALUE*]", SecurityElement.Escape(objProperty) + "&nbsp;");
 					} 
 					else 
 					{
-						strOut = strOut.Replace("[*VALUE1*]", objProperty + "&nbsp;");
+						strOut = strOut.Replace("[*VALUE1*]", SecurityElement.Escape(objProperty) + "&nbsp;");
 					}
 				}
 
@@ -529,7 +531,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				// expand details...
 				strOut = strOut.Replace("[*EXPANDIMAGE*]", "images\\GroupExpand-plus.gif");
 				strOut = strOut.Replace("[*EXPANDHEADER*]", Settings.ExpandHeadingName);
-				strOut = strOut.Replace("[*EXPANDDETAILS*]", RowDetails.MainValue);
+				strOut = strOut.Replace("[*EXPANDDETAILS*]", SecurityElement.Escape(RowDetails.MainValue));
 				strOut = strOut.Replace("[*EXPANDWIDTH*]", ((long)(100 * Settings.Settings.Count - 20)).ToString());
 
 				return strOut;
@@ -553,7 +555,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
                 string strOut;
 
                 // replace the step names accordingly...
-                strOut = propertyTemplateForStep.Replace("[*STEPNAME*]", S.Name);
+                strOut = propertyTemplateForStep.Replace("[*STEPNAME*]", SecurityElement.Escape(S.Name));
 
                 // replace the id of the step...
                 strOut = strOut.Replace("[*STEPID*]", Guid.NewGuid().ToString().Replace("-", "").Replace("{", "").Replace("}", "")).Replace("[*EXPANDIMAGE*]", "images\\GroupExpand-plus.gif");
@@ -693,8 +695,8 @@ namespace SourceCode.ProcessFlow2005.Runtime
 
 			//# block heading...
 			string strHeadingBlock;
-			strOut = strOut.Replace("[*S_SITEHEADER*]", DocLibName);
-			strOut = strOut.Replace("[*S_WORKFLOWNAME*]", WFTitle);
+			strOut = strOut.Replace("[*S_SITEHEADER*]", SecurityElement.Escape(DocLibName));
+			strOut = strOut.Replace("[*S_WORKFLOWNAME*]", SecurityElement.Escape(WFTitle));
 
 			if (Runtime) 
 			{

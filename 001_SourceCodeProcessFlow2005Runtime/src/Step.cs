@@ -130,9 +130,8 @@ namespace SourceCode.ProcessFlow2005.Runtime
                 // public constructor.
                 if (Node.Attributes.GetNamedItem("escalatedtimestamp").InnerText.Trim().Length > 0)
                 {
-                    // This parses with the current thread culture, matching the culture ToXML
-                    // wrote with. A file written under one culture may not read back under
-                    // another.
+                    // ToXML writes the invariant sortable form, which parses alike in every
+                    // culture; a date in the current culture's own format is read too.
                     mEscalatedTimeStamp = DateTime.Parse(Node.Attributes.GetNamedItem("escalatedtimestamp").InnerText);
                 }
                 else
@@ -244,9 +243,9 @@ namespace SourceCode.ProcessFlow2005.Runtime
         {
             string XML = "";
 
-            // The timestamp is formatted with the current culture's date format and escaped for
-            // the attribute. The constructor that reads XML expects that same format back.
-            XML += "<step name=\"" + SecurityElement.Escape(mName) + "\" description=\"" + SecurityElement.Escape(mDescription) + "\" number=\"" + mNumber + "\" escalated=\"" + mEscalated.ToString() + "\" escalatedtimestamp=\"" + SecurityElement.Escape(mEscalatedTimeStamp.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat)) + "\">";
+            // The timestamp is written in the invariant sortable form (2024-03-04T09:30:00),
+            // which the constructor that reads XML parses back in any culture.
+            XML += "<step name=\"" + SecurityElement.Escape(mName) + "\" description=\"" + SecurityElement.Escape(mDescription) + "\" number=\"" + mNumber + "\" escalated=\"" + mEscalated.ToString() + "\" escalatedtimestamp=\"" + SecurityElement.Escape(mEscalatedTimeStamp.ToString("s", System.Globalization.CultureInfo.InvariantCulture)) + "\">";
             XML += "<visibleproperties>";
             foreach (StringStringEntry Entry in mVisibleProperties)
             {

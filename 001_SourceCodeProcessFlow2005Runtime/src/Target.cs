@@ -162,15 +162,14 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			// ArgumentException, not the custom exceptions.
 			this.mStatus = (Statuses)System.Enum.Parse(typeof(Statuses), Node.Attributes.GetNamedItem("status").InnerText, true);
 			
-			// Serialized dates vary between cultures, so an invalid format is reported
-			// with the name of the offending attribute.
+			// An invalid date is reported with the name of the offending attribute.
 			try 
 			{
 				if (Node.Attributes.GetNamedItem("statuschanged").InnerText.Trim().Length > 0) 
 				{
-					// The date is parsed with the current culture, matching ToXML, which writes
-					// dates in the current culture's format. A file written under a different
-					// culture may fail here. A blank value becomes DateTime.MinValue.
+					// ToXML writes dates in the invariant sortable form (2024-03-04T09:30:00),
+					// which parses alike in every culture; a date in the current culture's own
+					// format is read too. A blank value becomes DateTime.MinValue.
 					this.mStatusChanged = System.DateTime.Parse(Node.Attributes.GetNamedItem("statuschanged").InnerText);
 				} 
 				else
@@ -317,10 +316,10 @@ namespace SourceCode.ProcessFlow2005.Runtime
                 "description=\"" + SecurityElement.Escape(XmlConvert.DecodeName(this.mDescription)) + "\" " + 
                 "status=\"" + this.mStatus.ToString() + "\" " +
 				"action=\"" + this.mAction.ToString() + "\" " +
-				"statuschanged=\"" + this.mStatusChanged.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat) + "\" " + 
-                "actionchanged=\"" + this.mActionChanged.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat) + "\" " + 
+				"statuschanged=\"" + this.mStatusChanged.ToString("s", CultureInfo.InvariantCulture) + "\" " + 
+                "actionchanged=\"" + this.mActionChanged.ToString("s", CultureInfo.InvariantCulture) + "\" " + 
                 "escalated=\"" + this.mEscalated.ToString() + "\" " + 
-                "escalatedtimestamp=\"" + this.mEscalatedTimeStamp.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat) + "\"" + 
+                "escalatedtimestamp=\"" + this.mEscalatedTimeStamp.ToString("s", CultureInfo.InvariantCulture) + "\"" + 
                 ">";
 			Result = Result + "<visibleproperties>";
 			foreach (StringStringEntry E in this.mVisibleProperties)
@@ -625,10 +624,10 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					Result = Result.Replace("[*BLOCK BEGIN 5*]" + InstanceBlock + "[*BLOCK END 5*]", TempResult);					
 					break;
 				case Types.User:
-					// A User target renders only its single member. This assumes at least one
-					// member; the XML constructor enforces exactly one when a members element is
-					// present.
-					Result = this.mMembers[0].GetHTML(true, RM, CI);
+					// A User target renders only its single member. One built without a member, or
+					// loaded without a members element, renders none but keeps the placeholder
+					// for its forwarded targets.
+					Result = this.mMembers.Count > 0 ? this.mMembers[0].GetHTML(true, RM, CI) : "[*SERIALTARGETS*]";
 					break;
 			}
 

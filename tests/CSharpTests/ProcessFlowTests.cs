@@ -1,5 +1,8 @@
 using System;
+using System.Globalization;
 using System.IO;
+using System.Runtime.Serialization;
+using System.Threading;
 using SourceCode.ProcessFlow2005.Runtime;
 using SourceCode.ProcessFlow2005.Runtime.Collections.MemberArrayList;
 using SourceCode.ProcessFlow2005.Runtime.Exceptions;
@@ -131,9 +134,11 @@ public class ProcessFlowTests
     {
         ProcessFlow flow = BuildFlow();
         Member dave = flow.Steps[0].Targets[1].Members[0].Forwards[0].Members[0];
+        dave.Comments = "Grüße";
         ProcessFlow restored = ProcessFlow.CreateObject(flow.GetSerializedXML());
         Assert.Equal(Describe(flow), Describe(restored));
         Assert.Equal("Dave", restored.FindMember(dave.Guid).Name);
+        Assert.Equal("Grüße", restored.FindMember(dave.Guid).Comments);
         Assert.Equal(2, restored.Escalated);
         Assert.Equal(flow.EscalatedTimeStamp, restored.EscalatedTimeStamp);
 
@@ -141,6 +146,38 @@ public class ProcessFlowTests
         Assert.Equal(dave.Guid, copy.Guid);
         Assert.Equal(dave.StatusChanged, copy.StatusChanged);
         Assert.Equal("Carol", copy.ParentMember.Name);
+        Assert.Equal("Grüße", copy.Comments);
+
+        // Data of other types (a saved configuration, a framework object) is refused, not built
+        Assert.Throws<SerializationException>(() => ProcessFlow.CreateObject(new Config().getSerializedXML()));
+        Assert.Throws<SerializationException>(() => Member.CreateObject("<SOAP-ENV:Envelope xmlns:SOAP-ENV=\"http://schemas.xmlsoap.org/soap/envelope/\"><SOAP-ENV:Body><a1:Version id=\"ref-1\" xmlns:a1=\"http://schemas.microsoft.com/clr/ns/System\"><_Major>1</_Major><_Minor>2</_Minor><_Build>-1</_Build><_Revision>-1</_Revision></a1:Version></SOAP-ENV:Body></SOAP-ENV:Envelope>"));
+    }
+
+    [Fact]
+    public void RoundTripsMarkupAndDatesThroughXmlAcrossCultures()
+    {
+        ProcessFlow flow = new ProcessFlow(FlowXml("40").Replace("Leave", "R&amp;D &lt;Leave&gt;").Replace("\"Anna\"", "\"Anna &amp; Co\"")
+            .Replace("statuschanged=\"\" actionchanged", "statuschanged=\"2024-01-05T00:00:00\" actionchanged"), false);
+        Member anna = flow.Steps[0].Targets[0].Members[1];
+        anna.Comments = "Fine & \"done\" <ok>";
+        anna.VisibleProperties.Add("Cost", "< 5 & > 2");
+        CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+        try
+        {
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+            string xml = flow.ToXML();
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
+            ProcessFlow back = new ProcessFlow(xml, false);
+            Member m = back.Steps[0].Targets[0].Members[1];
+            Assert.Equal("R&D <Leave>", back.Name);
+            Assert.Equal("Anna & Co", m.Name);
+            Assert.Equal(anna.Comments, m.Comments);
+            Assert.Equal("< 5 & > 2", m.VisibleProperties["Cost"]);
+            Assert.Equal(new DateTime(2024, 1, 2), m.StatusChanged);
+            Assert.Equal(new DateTime(2024, 1, 5), back.Steps[0].Targets[0].StatusChanged);
+            Assert.Equal(new DateTime(2024, 3, 4, 9, 30, 0), back.EscalatedTimeStamp);
+        }
+        finally { Thread.CurrentThread.CurrentCulture = culture; }
     }
 
     [Fact]
@@ -148,11 +185,17 @@ public class ProcessFlowTests
     {
         ProcessFlow flow = BuildFlow();
         flow.Completed = 40;
-        flow.WFTitle = "Claim 7";
+        flow.WFTitle = "Claim 7 & 8";
+        flow.Steps[1].AddTarget("Ivy & Co", "Pay <all>", Types.User, Actions.None, Statuses.Pending, "Tom & Jerry").Members[0].VisibleProperties.Add("Note", "\"A\" & B");
+        flow.Steps[1].AddTarget(new Target("Jo", "", Types.User, Actions.None, Statuses.Pending, "", false));
         ProcessFlow.Runtime = true;
         string html = flow.RenderProcessViewHTMLDocument();
         Assert.StartsWith("<html>", html);
-        Assert.Contains("Process Flow: Claim 7", html);
+        Assert.Contains("Process Flow: Claim 7 &amp; 8", html);
+        Assert.Contains(">Ivy &amp; Co</span>", html);
+        Assert.Contains("<td>Pay &lt;all&gt;</td>", html);
+        Assert.Contains("<td>Tom &amp; Jerry</td>", html);
+        Assert.Contains("<td>&quot;A&quot; &amp; B</td>", html);
         Assert.Contains("width=\"40%\">40%</td><td>&nbsp;</td>", html);
         Assert.Contains("title=\"Escalated 2 time(s)\"", html);   // the flow
         Assert.Contains("title=\"Escalated 1 time(s)\"", html);   // the step
@@ -181,7 +224,7 @@ public class ProcessFlowTests
     [Fact]
     public void RendersPropertyGridSortedByStringOrDate()
     {
-        ProcessFlow flow = new ProcessFlow(FlowXml("40"), false);
+        ProcessFlow flow = new ProcessFlow(FlowXml("40").Replace("\"c2\"", "\"c2 &lt;ok&gt;\""), false);
         PropertyGridSettings settings = new PropertyGridSettings("Tasks", "Comments", "comments")
             .AddHeading("Who", "name").AddHeading("Since", "statuschanged").AddHeading("State", "status");
 
@@ -191,7 +234,7 @@ public class ProcessFlowTests
         Assert.StartsWith("<html>", html);
         Assert.Contains(">Tasks</span>", html);
         Assert.Contains(">Who</span></td><td class=\"PF2005-Properties.Heading-Cell\"><span class=\"PF2005-Properties.Heading-Font\">Since</span>", html);
-        Assert.Contains("<b>Comments:</b> c2", html);
+        Assert.Contains("<b>Comments:</b> c2 &lt;ok&gt;", html);
         Assert.Contains(">Finished&nbsp;</span>", html);
         Assert.DoesNotContain(">Pay</span>", html);   // Erin has no comments: the step shows no rows
         Assert.DoesNotContain("[*", html);
