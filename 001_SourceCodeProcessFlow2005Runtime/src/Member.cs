@@ -461,7 +461,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		
 		public Target AddForwarded(string Name, string Description, Types Type, Actions Action, Statuses Status)
 		{			
-			mStatus = Statuses.Forwarded;			
+			this.Status = Statuses.Forwarded;			
 			Target fwd = null;
 			switch (Type)
 			{				
@@ -476,7 +476,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		public void AddForwarded(Target ForwardedTarget)
 		{					
 			if(ForwardedTarget == null) throw new InvalidParameterException("Unable to add the new target to the array - can not add null objects.");			
-			mStatus = Statuses.Forwarded;
+			this.Status = Statuses.Forwarded;
 			switch (ForwardedTarget.Type)
 			{				
 				case Types.User: 					
@@ -494,7 +494,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		public void AddRedirected(Target RedirectedTarget)
 		{					
 			if(RedirectedTarget == null) throw new InvalidParameterException("Unable to add the new target to the array - can not add null objects.");			
-			mStatus = Statuses.Redirected;
+			this.Status = Statuses.Redirected;
 			switch (RedirectedTarget.Type)
 			{				
 				case Types.User: 					

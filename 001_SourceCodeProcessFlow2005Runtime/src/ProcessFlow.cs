@@ -375,7 +375,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				}
 
 				double dd = ((double) j / (double) i) * 100;
-				this.mCompleted = System.Convert.ToByte(100 - System.Convert.ToByte(dd));
+				if (i > 0) this.mCompleted = System.Convert.ToByte(100 - System.Convert.ToByte(dd));
 			}
 		}
 	
@@ -637,7 +637,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
             }
             
             double d = ((double)completedTargets / (double)totalTargets) * 100;
-            this.mCompleted = System.Convert.ToByte(100 - System.Convert.ToByte(d));
+            if (totalTargets > 0) this.mCompleted = System.Convert.ToByte(100 - System.Convert.ToByte(d));
         }
         
 
@@ -702,17 +702,18 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			{
 				// show progress too
 
-				// block start...
-				if (mCompleted == 0) 
+				// block start... (an empty bar shows 1%; the stored value stays as it is)
+				byte bCompleted = mCompleted;
+				if (bCompleted == 0) 
 				{
-					mCompleted = 1;
+					bCompleted = 1;
 				}
 
-				strOut = strOut.Replace("[*COMPLETED*]", mCompleted.ToString());
+				strOut = strOut.Replace("[*COMPLETED*]", bCompleted.ToString());
 
-				if (mCompleted > 0) 
+				if (bCompleted > 0) 
 				{
-					strOut = strOut.Replace("[*COMPLETED2*]", mCompleted + "%");
+					strOut = strOut.Replace("[*COMPLETED2*]", bCompleted + "%");
 				}
 
 				if (mCompleted >= 100) 
