@@ -73,6 +73,7 @@ End Class
 ''' 32-bit. These widths are part of the archive format, so changing a field's type changes the
 ''' layout.
 ''' </summary>
+<Serializable()> _
 Public Class Activity
 
 #Region " Class Member Declarations "

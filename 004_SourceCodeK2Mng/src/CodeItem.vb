@@ -4,6 +4,7 @@ Imports System.Resources
 ''' Code text with its name and type. ErrorLogItem.LoadCodeItem fetches this type by its code
 ''' ID.
 ''' </summary>
+<Serializable()> _
 Public Class CodeItem
 
 #Region " Class Member Declarations "

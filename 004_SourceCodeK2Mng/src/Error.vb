@@ -365,6 +365,7 @@ End Class
 ''' Error filter settings. Each Use flag switches one filter on. FromDate and ToDate are stored
 ''' whatever their Use flags say.
 ''' </summary>
+<Serializable()> _
 Public Class ErrorProfile
 
 #Region "Constructors"

@@ -1,4 +1,4 @@
-Public Class IPCErrorDetails
+<Serializable()> Public Class IPCErrorDetails
 
 	''' <summary>
 	''' Sets/gets the id.

@@ -1,4 +1,4 @@
-Public Class IPCReturnErrorDetails
+<Serializable()> Public Class IPCReturnErrorDetails
 #Region "Properties"
 	''' <summary>
 	''' Sets/gets the id.

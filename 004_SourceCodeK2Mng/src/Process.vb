@@ -1,6 +1,6 @@
 Imports System
 Imports System.Collections
-Public Class ProcessSets
+<Serializable()> Public Class ProcessSets
     Implements IEnumerable
     Friend m_Items As New ArrayList
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator

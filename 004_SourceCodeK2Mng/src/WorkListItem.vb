@@ -4,6 +4,7 @@ Imports System.Data
 ''' <summary>
 ''' One worklist entry as read from the server archive.
 ''' </summary>
+<Serializable()> _
 Public Class WorkListItem
 
     Public Sub New()

@@ -79,7 +79,7 @@ Public Class K2ManagerDirectoryTests
     <Fact()> Public Sub WorklistFiltersRedirectAndRelease()
         Dim manager As K2Manager = ServerTestData.LogOn(State)
         Dim items As WorkListItems = manager.GetWorkListItems()
-        Assert.Equal(2, items.Count)
+        Assert.Equal(2, K2ManagerProcessTests.RoundTrip(items).Count)
         Assert.Equal(New Object() {1L, "Leave", "Approve", "Decide", "Leave Ann", New DateTime(2024, 3, 1, 9, 0, 0), "DEMO\Bob", WorkListItem.WorklistStatus.Allocated}, _
             New Object() {items(0).ID, items(0).ProcName, items(0).ActivityName, items(0).EventName, items(0).Folio, items(0).StartDate, items(0).Destination, items(0).Status})
         Assert.Equal(2L, manager.GetWorkListItems("SALES\Cy")(0).ID)

@@ -34,7 +34,7 @@ Public Class K2ManagerErrorTests
     <Fact>
     Public Sub ErrorProfilesAreCreatedUpdatedAndDeleted()
         Dim manager As K2Manager = LogOn(Data)
-        Assert.Equal(3, manager.GetErrorProfiles().Count)
+        Assert.Equal(3, K2ManagerProcessTests.RoundTrip(manager.GetErrorProfiles()).Count)
 
         Dim created As New ErrorProfile With {.ID = 99, .Name = "Late", .ProcessSetID = 1, .ProcessSetName = "Sales\Order", .UseToDate = True, .ToDate = #4/1/2024#, .UseIPCErrors = True}
         Assert.Equal(4L, manager.CreateErrorProfile(created))
@@ -80,6 +80,8 @@ Public Class K2ManagerErrorTests
         Dim returnError As ErrorLogItem = log.Item(2)
         returnError.LoadIPCReturnErrorDetails(manager)
         Assert.Equal(5253, returnError.IPCReturnErrorDetails.Port)
+        Dim copy As ErrorLog = K2ManagerProcessTests.RoundTrip(log)
+        Assert.Equal("Invoice.Send()|billing|5253", String.Join("|", copy.Item(0).Code.CodeText, copy.Item(1).IPCErrorDetails.Server, copy.Item(2).IPCReturnErrorDetails.Port))
 
         Assert.Equal("Send invoice", manager.GetCodeItem(5).CodeName)
         Assert.Equal(5252, manager.GetIPCErrorDetails(7).Port)

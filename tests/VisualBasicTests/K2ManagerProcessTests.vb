@@ -22,6 +22,15 @@ Public Class K2ManagerProcessTests
         Return String.Join(",", List.Cast(Of Object)().Select(Function(o) CStr(CallByName(o, Name, CallType.Get))))
     End Function
 
+    ' A binary round trip, as out-of-process session state or remoting makes of a serializable result.
+    Friend Shared Function RoundTrip(Of T)(ByVal Value As T) As T
+        Dim stream As New IO.MemoryStream
+        Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        formatter.Serialize(stream, Value)
+        stream.Position = 0
+        Return DirectCast(formatter.Deserialize(stream), T)
+    End Function
+
     <Fact()> Public Sub CatalogueListsFoldersSetsVersionsAndPermissions()
         Dim manager As K2Manager = ServerTestData.LogOn(State)
         Dim folders As ProcessFolders = manager.GetProcessFolders()
@@ -30,6 +39,7 @@ Public Class K2ManagerProcessTests
         Assert.Equal("Expense", Names(folders.Item(0).ProcessSets, "Name"))
         Assert.Equal("Finance\Claims\Travel", folders.Item(0).ProcessFolders.Item(0).ProcessSets.Item(0).FullName)
         Assert.Equal("Notify", Names(folders.Item(1).ProcessSets, "Name"))
+        Assert.Equal("Expense", Names(RoundTrip(folders).Item(0).ProcessSets, "Name"))
 
         ' A set's ProcID is its default version.
         Dim sets As ProcessSets = manager.GetProcSets()
@@ -125,6 +135,7 @@ Public Class K2ManagerProcessTests
         Dim manager As K2Manager = ServerTestData.LogOn(State)
         Dim activities As Activities = manager.GetProcInstActivities(1)
         Assert.Equal("Submit,Approve", Names(activities, "Name"))
+        Assert.Equal("Submit,Approve", Names(RoundTrip(activities), "Name"))
         Assert.Equal("2|1|Manager approval|2|60", activities.Item(1).ID & "|" & activities.Item(1).ProcID & "|" & activities.Item(1).Description & "|" & activities.Item(1).Priority & "|" & activities.Item(1).ExpectedDuration)
         Assert.Equal(0, manager.GetProcInstActivities(2).Count)
 
