@@ -1,3 +1,4 @@
+Imports System.Security
 Imports System.Web.Services
 
 <WebService(Namespace:="SourceCode.K2Mng"), Serializable()> Public Class K2Manager
@@ -1157,16 +1158,16 @@ Imports System.Web.Services
                 bAnonymous = Me.Server.AllowAnonymous
 
                 strUsers &= "<ServerSetting Name=""UMName"""
-                strUsers &= " Value=""" & Me.Server.UMName & """/>"
+                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMName) & """/>"
 
                 strUsers &= "<ServerSetting Name=""UMAssembly"""
-                strUsers &= " Value=""" & Me.Server.UMAssembly & """/>"
+                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMAssembly) & """/>"
 
                 strUsers &= "<ServerSetting Name=""UMType"""
-                strUsers &= " Value=""" & Me.Server.UMType & """/>"
+                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMType) & """/>"
 
                 strUsers &= "<ServerSetting Name=""UMData"""
-                strUsers &= " Value=""" & Me.Server.UMData & """/>"
+                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMData) & """/>"
 
                 strUsers &= "<ServerSetting Name=""IPCRetryCount"""
                 strUsers &= " Value=""" & Me.Server.IPCRetryCount & """/>"

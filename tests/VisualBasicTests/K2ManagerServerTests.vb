@@ -121,6 +121,7 @@ Public Class K2ManagerServerTests
             .LoadServerSettings()
             .AllowAnonymous = False
             .UMName = "External"
+            .UMData = "Sales & ""Staff"" <all>"
             .ManagedUsersEnableForWorklist = True
             .DBName = "Workflow2"
             .LogDBUseWinAuth = False
@@ -139,7 +140,7 @@ Public Class K2ManagerServerTests
         With again.Server
             Assert.False(.AllowAnonymous OrElse .LogDBUseWinAuth)
             Assert.True(.ManagedUsersEnableForWorklist AndAlso .DBUseWinAuth)
-            Assert.Equal({"External", "Workflow2", "other.log", "6000", "LK2", "4,0,7"}, New String() {.UMName, .DBName, .TraceFile, .Port, .LicenseKey, .CPUConfig})
+            Assert.Equal({"External", "Sales & ""Staff"" <all>", "Workflow2", "other.log", "6000", "LK2", "4,0,7"}, New String() {.UMName, .UMData, .DBName, .TraceFile, .Port, .LicenseKey, .CPUConfig})
             Assert.Equal({20, 90, 3}, New Integer() {.ThreadPoolingCount, .IPCRetryInterval, .IPCRetryCount})
         End With
 
