@@ -301,9 +301,10 @@ End Class
 
 
 ''' <summary>
-''' Collection of error log entries, filled from an archive by Load.
+''' Collection of error log entries, filled from an archive by Load. The GetErrorLogs web
+''' method returns it as XML, whose serializer adds each item through Add(Object).
 ''' </summary>
-<Serializable()> _
+<Serializable(), System.Xml.Serialization.XmlInclude(GetType(ErrorLogItem))> _
 Public Class ErrorLog
     Implements System.Collections.IEnumerable
 
@@ -330,7 +331,7 @@ Public Class ErrorLog
         End Get
     End Property
 
-    Public Function Add(ByVal oErrorLogItem As ErrorLogItem)
+    Public Function Add(ByVal oErrorLogItem As Object)
         m_Items.Add(oErrorLogItem)
     End Function
 

@@ -1,4 +1,5 @@
 Imports System.Security
+Imports System.Web
 Imports System.Web.Services
 
 <WebService(Namespace:="SourceCode.K2Mng"), Serializable()> Public Class K2Manager
@@ -24,6 +25,14 @@ Imports System.Web.Services
         IPCFetch = 22
         IPCDelete = 23
     End Enum
+    ' A web method runs on a new K2Manager for each request, so the session keeps the logged-on
+    ' server between them. Outside a web request there is no session.
+    Private Shared ReadOnly Property Session() As SessionState.HttpSessionState
+        Get
+            If IsNothing(HttpContext.Current) Then Return Nothing
+            Return HttpContext.Current.Session
+        End Get
+    End Property
     Public Sub ValidateAdminRights()
         If Me.Server Is Nothing Then
             Throw New Exception("Please log on to the K2.net server by using the Login function before making any additional calls to the Server.")
@@ -39,16 +48,18 @@ Imports System.Web.Services
             Throw New Exception("The User : '" & Me.Server.LoggedOnUser & "' does not have the necessary rights to perform this action, please contact your System Administrator")
         End If
     End Sub
-    <WebMethod(MessageName:="LoginAuth")> Public Function Login(ByVal ServerName As String, ByVal PortID As Integer) As Boolean
+    <WebMethod(MessageName:="LoginAuth", EnableSession:=True)> Public Function Login(ByVal ServerName As String, ByVal PortID As Integer) As Boolean
         Server.Name = ServerName
         Server.Port = PortID
+        If Not IsNothing(Session) Then Session("K2Mng.Server") = Me.Server
         Return Me.Server.Login(Me.Server.Name, Me.Server.Port)
     End Function
-    <WebMethod(MessageName:="LoginConstr")> Public Function Login(ByVal ServerName As String, ByVal PortID As Integer, ByVal ConStr As String) As Boolean
+    <WebMethod(MessageName:="LoginConstr", EnableSession:=True)> Public Function Login(ByVal ServerName As String, ByVal PortID As Integer, ByVal ConStr As String) As Boolean
         Dim bReturn As Boolean
 
         Server.Name = ServerName
         Server.Port = PortID
+        If Not IsNothing(Session) Then Session("K2Mng.Server") = Me.Server
 
         If ConStr.Trim.Length = 0 Then
             bReturn = Me.Server.Login(Me.Server.Name, Me.Server.Port)
@@ -433,8 +444,9 @@ Imports System.Web.Services
         End Try
 
     End Function
-    <WebMethod()> Public Function GetErrorLogs(ByVal ErrorProfileID As Int64) As ErrorLog
+    <WebMethod(EnableSession:=True)> Public Function GetErrorLogs(ByVal ErrorProfileID As Int64) As ErrorLog
         Try
+            If Not IsNothing(Session) AndAlso (IsNothing(Me.Server) OrElse IsNothing(Me.Server.CSCClient)) Then Me.Server = Session("K2Mng.Server")
             ValidateAdminRights()
 
             Dim oErrorLog As New ErrorLog

@@ -90,6 +90,31 @@ Public Class K2ManagerErrorTests
         Assert.Contains("code item 6", ex.Message)
     End Sub
 
+    ' The web methods come as separate requests, each on a new K2Manager, in one session.
+    <Fact>
+    Public Sub ErrorLogsWebMethodUsesTheLogOnOfAnEarlierRequest()
+        WriteData(Data)
+        Dim session As New Web.SessionState.HttpSessionStateContainer("s", New Web.SessionState.SessionStateItemCollection(), Nothing, 20, True, Web.HttpCookieMode.UseCookies, Web.SessionState.SessionStateMode.InProc, False)
+        Dim request As Action = Sub()
+                                    Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("", "http://localhost/K2Manager.asmx", ""), New Web.HttpResponse(IO.TextWriter.Null))
+                                    Web.SessionState.SessionStateUtility.AddHttpSessionStateToContext(Web.HttpContext.Current, session)
+                                End Sub
+        Dim log As ErrorLog
+        Try
+            request()
+            Assert.True(New K2Manager().Login(ServerName, ServerPort))
+            request()
+            log = New K2Manager().GetErrorLogs(1)
+        Finally
+            Web.HttpContext.Current = Nothing
+        End Try
+        Assert.Equal(New Long() {1, 2, 3, 4, 5}, IDs(log))
+        ' The answer goes back as XML.
+        Dim xml As New IO.StringWriter
+        Call New Xml.Serialization.XmlSerializer(GetType(ErrorLog)).Serialize(xml, log)
+        Assert.Contains("<Description>Null reference</Description>", xml.ToString())
+    End Sub
+
     ' Kind flags, the process set (0: any) and the dates each profile uses; an unknown profile fails.
     <Fact>
     Public Sub ProfileFiltersSelectTheErrors()
