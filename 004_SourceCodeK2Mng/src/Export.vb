@@ -31,22 +31,24 @@ Public Class Export
 
         oFileInfo = New FileInfo(ReferencePath)
         oStreamIn = oFileInfo.OpenRead()
-        ' CInt limits a file to Int32.MaxValue bytes; a larger Length throws
-        ' OverflowException. For example, a 1,024-byte file gives indexes 0 to 1,023.
-        ReDim oByte(CInt(oStreamIn.Length) - 1)
-        oStreamIn.Read(oByte, 0, oStreamIn.Length)
+        Try
+            ' CInt limits a file to Int32.MaxValue bytes; a larger Length throws
+            ' OverflowException. For example, a 1,024-byte file gives indexes 0 to 1,023.
+            ReDim oByte(CInt(oStreamIn.Length) - 1)
+            oStreamIn.Read(oByte, 0, oStreamIn.Length)
 
-        If Not IsNothing(oByte) Then
-            oRef.FileBytes = oByte
-            ' FileName is the bare file name, while Path keeps the path exactly as it was
-            ' passed in.
-            oRef.FileName = oFileInfo.Name
-            oRef.Path = ReferencePath
-            oRef.ModifiedDate = oFileInfo.LastWriteTime
-            m_Items.Add(oRef)
-        End If
-
-        oStreamIn.Close()
+            If Not IsNothing(oByte) Then
+                oRef.FileBytes = oByte
+                ' FileName is the bare file name, while Path keeps the path exactly as it was
+                ' passed in.
+                oRef.FileName = oFileInfo.Name
+                oRef.Path = ReferencePath
+                oRef.ModifiedDate = oFileInfo.LastWriteTime
+                m_Items.Add(oRef)
+            End If
+        Finally
+            oStreamIn.Close()
+        End Try
         oRef = Nothing
         oStreamIn = Nothing
         oFileInfo = Nothing

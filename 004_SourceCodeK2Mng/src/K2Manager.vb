@@ -564,12 +564,12 @@ Imports System.Web.Services
 
             If Not IsNothing(arStringTable) Then
                 ar = arStringTable
-                arStringTable = Nothing
                 If Not IsNothing(Me.Server.CSCClient) Then
 
                     ar.Update()
 
                     arReturn = Server.CSCClient.Call(ar, CShort(CallApp.ServerCall))
+                    arStringTable = Nothing
                     Return True
 
                 End If
