@@ -16,7 +16,6 @@ Imports System.Data.SqlClient
 Imports SourceCode.K2Utilities
 Imports SourceCode.K2SPUtilities.K2SpsList
 Imports System.Threading
-Imports System.Security
 
 Public Class Templates
     Implements System.Collections.IEnumerable

@@ -1,5 +1,3 @@
-Imports System.Security
-Imports System.Web
 Imports System.Web.Services
 
 <WebService(Namespace:="SourceCode.K2Mng"), Serializable()> Public Class K2Manager
