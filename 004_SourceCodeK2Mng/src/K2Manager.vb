@@ -565,9 +565,9 @@ Imports System.Web.Services
                 If Not IsNothing(Me.Server.CSCClient) Then
 
                     ar.Update()
+                    arStringTable = Nothing
 
                     arReturn = Server.CSCClient.Call(ar, CShort(CallApp.ServerCall))
-                    arStringTable = Nothing
                     Return True
 
                 End If

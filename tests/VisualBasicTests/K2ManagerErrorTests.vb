@@ -189,6 +189,14 @@ Public Class K2ManagerErrorTests
         Assert.Equal("Approver=DEMO\Carla", Entries(manager.GetStringTable("HR")))
         Assert.Equal(0, manager.GetStringTable("Finance").Count)
         Assert.False(manager.UpdateStringTable())
+
+        ' A refused batch is not sent again: the next change goes through on its own.
+        manager.EditStringTableEntry("Sales", "NoSuch", "X", "Y")
+        Assert.ThrowsAny(Of Exception)(Function() manager.UpdateStringTable())
+        Assert.Equal("Manager=DEMO\Ben;Region=North", Entries(manager.GetStringTable("Sales")))
+        manager.DeleteStringTableEntry("Sales", "Region")
+        Assert.True(manager.UpdateStringTable())
+        Assert.Equal("Manager=DEMO\Ben", Entries(manager.GetStringTable("Sales")))
     End Sub
 
     Private Shared Function Entries(ByVal Table As StringTable) As String
