@@ -42,7 +42,7 @@ public class CustomActionsSite : IDisposable
         int port = ((IPEndPoint)listener.LocalEndpoint).Port;
         listener.Stop();
         string root = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(Source()), "..", ".."));
-        var start = new ProcessStartInfo("setsid", "bash serve.sh 005_SourceCodeCustomActions/src " + port) { WorkingDirectory = root, UseShellExecute = false };
+        var start = new ProcessStartInfo("setsid", "bash serve.sh SourceCode.CustomActions/src " + port) { WorkingDirectory = root, UseShellExecute = false };
         start.EnvironmentVariables["WORKFLOW_SERVER_DATA"] = data;
         start.EnvironmentVariables["MONO_IOMAP"] = "all";
         servers.Add(Process.Start(start));
