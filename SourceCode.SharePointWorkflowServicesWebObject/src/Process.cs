@@ -6,8 +6,8 @@ using SourceCode.SharePoint.HelperClasses;
 namespace SourceCode.SharePointWorkflowServicesWebObject
 {
 	/// <summary>
-	/// One workflow process as shown to the user; the string fields start empty rather than null,
-	/// and SelectedAction starts at -1.
+	/// One workflow process as shown to the user; the string fields but the name and server name
+	/// start empty rather than null, and SelectedAction starts at -1.
 	/// </summary>
 	public class Process
 	{

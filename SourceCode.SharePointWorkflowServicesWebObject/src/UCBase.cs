@@ -18,8 +18,8 @@ using SourceCode.SharePoint;
 namespace SourceCode.SharePointWorkflowServicesWebObject
 {
 	/// <summary>
-	/// Base for wizard panel controls; the host page must hook MoveNext, SaveState and
-	/// InitPageTitle before the navigation helpers run, or they throw a NullReferenceException.
+	/// Base for wizard panel controls; the host page must hook MoveNext and SaveState before the
+	/// navigation helpers run, or they throw a NullReferenceException. InitPageTitle may stay unhooked.
 	/// </summary>
 	public class UCBase : UserControl
 	{
