@@ -17,7 +17,6 @@ namespace SourceCode.CustomActions
         {
             string configXml = "";
             StreamReader srConfig = null;
-            HttpContext context = HttpContext.Current;
 
             try
             {   
