@@ -431,7 +431,7 @@ Public Class SPSUtilities
         Dim strNumberOfRetries As String = GetInfoPathProperty("TempFile/NumberOfRetries")
         Dim strMillisecondsBetweenRetries As String = GetInfoPathProperty("TempFile/MillisecondsBetweenRetries")
 
-        Dim iNumberOfRetries As Integer = 5
+        Dim iNumberOfRetries As Integer = INFOPATH_DEFAULT_RETRIES
         If strNumberOfRetries <> "" Then
             iNumberOfRetries = CInt(strNumberOfRetries.Trim)
         End If
