@@ -6,7 +6,7 @@ Imports System.Xml
 Imports SourceCode.K2SPUtilities
 Imports Xunit
 
-' Issue 8: the jobs of SPSUtilities (002): task XML, forms, attachment fields, temp files, the
+' The jobs of SPSUtilities: task XML, forms, attachment fields, temp files, the
 ' list web service of the stand-in site, and the configuration files beside the assembly.
 Public Class SPSUtilitiesTests
     Private ReadOnly Utilities As New SPSUtilities
