@@ -63,7 +63,6 @@ public class ConfigObjectTests
         return sb.ToString().Trim();
     }
 
-    // Job 1
     [Fact]
     public void BuildsTwoStageConfiguration()
     {
@@ -76,7 +75,6 @@ public class ConfigObjectTests
         Assert.Equal("SourceSPS", c.SourceDocumentLibrary.Type);
     }
 
-    // Job 2
     [Fact]
     public void WritesXmlAndReadsPartsBack()
     {
@@ -102,7 +100,6 @@ public class ConfigObjectTests
         Assert.True(back.Overwrite);
     }
 
-    // Job 3
     [Fact]
     public void SavesAsSoapAndRestores()
     {
@@ -118,7 +115,6 @@ public class ConfigObjectTests
         Assert.Equal(soap, Encoding.ASCII.GetString(ms.ToArray()));
     }
 
-    // Job 4
     [Fact]
     public void ProcessUserViewXmlHasSerialAndParallelSteps()
     {
