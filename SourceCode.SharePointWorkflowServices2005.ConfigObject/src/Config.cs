@@ -52,7 +52,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 			}
 		}
 
-		private sealed class getBinder : SerializationBinder
+		private sealed class ConfigTypeBinder : SerializationBinder
 		{
 			public override Type BindToType(string assemblyName, string typeName)
 			{
@@ -103,7 +103,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 			{
 				Soap.SoapFormatter formatter = new Soap.SoapFormatter();
 				formatter.AssemblyFormat = FormatterAssemblyStyle.Simple;
-				formatter.Binder = new getBinder();
+				formatter.Binder = new ConfigTypeBinder();
 
 				object anObject=formatter.Deserialize(xmlData);
 				thisConfig=(Config)anObject;
