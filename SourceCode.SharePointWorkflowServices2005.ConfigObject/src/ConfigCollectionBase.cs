@@ -121,7 +121,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 		/// </summary>
 		public void Resort()
 		{
-			InnerList.Sort(new StageComparer());
+			InnerList.Sort(new OrderComparer());
 		}
 
 		public string getXML()
@@ -145,7 +145,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 
 		#region IComparer Implmentation
 
-		private class StageComparer: IComparer
+		private class OrderComparer: IComparer
 		{
 			#region IComparer Implmentation
 			public int Compare(Object x, Object y)
