@@ -105,8 +105,7 @@ namespace SourceCode.SharePointWorkflowServices2005.ConfigObject
 				formatter.AssemblyFormat = FormatterAssemblyStyle.Simple;
 				formatter.Binder = new ConfigTypeBinder();
 
-				object anObject=formatter.Deserialize(xmlData);
-				thisConfig=(Config)anObject;
+				thisConfig=(Config)formatter.Deserialize(xmlData);
 
 			}
 			catch(Exception ex)
