@@ -2,7 +2,7 @@ Imports System.IO
 Imports SourceCode.K2Mng
 Imports Xunit
 
-' Issue 7: domains, users, groups, permissions, worklist, admin users and export through K2Manager.
+' Domains, users, groups, permissions, worklist, admin users and export through K2Manager.
 Public Class K2ManagerDirectoryTests
     Private Const State As String = _
         "<Domains UserManager='ADS'><Domain Name='DEMO' Path='LDAP://DC=demo'/><Domain Name='SALES' Path='LDAP://DC=sales'/></Domains>" & _

@@ -2,7 +2,7 @@ Imports SourceCode.K2Mng
 Imports WorkflowServer
 Imports Xunit
 
-' Issue 5: the process catalogue, process instances and activities through K2Manager.
+' The process catalogue, process instances and activities through K2Manager.
 Public Class K2ManagerProcessTests
     Private Const State As String = _
         "<ProcessFolders><Folder Name='Finance' Primary='true'><Folder Name='Claims'/></Folder><Folder Name='CustomActions' Primary='true'/></ProcessFolders>" & _

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports SourceCode.K2Mng
 Imports Xunit
 
-' Issue 4: log on, admin rights and the server settings of the workflow server.
+' Log on, admin rights and the server settings of the workflow server.
 Public Class K2ManagerServerTests
     Private Const Settings As String = _
         "<ServerSettings ServerID=""7"" DBServer=""db1"" DBName=""Workflow"" DBUser=""wf"" DBPassword=""pw"" DBUseWinAuth=""true"" " & _
