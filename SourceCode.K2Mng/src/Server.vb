@@ -631,7 +631,7 @@ Imports SourceCode.K2CSC
             ar.AddString(m_DBName)
             ar.AddString(m_DBUser)
             ar.AddString(m_DBPassword)
-            If Convert.ToInt32(ar.Version) >= CType(2, Int32) Then
+            If Convert.ToInt32(ar.Version) >= 2 Then
                 ar.AddBool(Me.m_DBUseWinAuth)
             End If
 
@@ -640,7 +640,7 @@ Imports SourceCode.K2CSC
             ar.AddString(m_LogDBName)
             ar.AddString(m_LogDBUser)
             ar.AddString(m_LogDBPassword)
-            If Convert.ToInt32(ar.Version) >= CType(2, Int32) Then
+            If Convert.ToInt32(ar.Version) >= 2 Then
                 ar.AddBool(Me.m_LogDBUseWinAuth)
             End If
 
@@ -666,7 +666,7 @@ Imports SourceCode.K2CSC
                 ar.AddString(m_TraceFile)
 
             End If
-            If Convert.ToInt32(ar.Version) >= CType(2, Int32) Then
+            If Convert.ToInt32(ar.Version) >= 2 Then
                 ar.AddInt32(m_IPCRetryCount)
                 ar.AddInt32(m_IPCRetryInterval)
             End If
@@ -782,7 +782,7 @@ Imports SourceCode.K2CSC
             m_DBName = ar.GetString()
             m_DBUser = ar.GetString()
             m_DBPassword = ar.GetString()
-            If Convert.ToInt32(ar.Version) >= CType(2, Int32) Then
+            If Convert.ToInt32(ar.Version) >= 2 Then
                 Me.m_DBUseWinAuth = ar.GetBool()
             End If
 
@@ -791,7 +791,7 @@ Imports SourceCode.K2CSC
             m_LogDBName = ar.GetString()
             m_LogDBUser = ar.GetString()
             m_LogDBPassword = ar.GetString()
-            If Convert.ToInt32(ar.Version) >= CType(2, Int32) Then
+            If Convert.ToInt32(ar.Version) >= 2 Then
                 Me.m_LogDBUseWinAuth = ar.GetBool()
             End If
 
@@ -815,7 +815,7 @@ Imports SourceCode.K2CSC
                 m_TraceFile = ar.GetString()
 
             End If
-            If Convert.ToInt32(ar.Version) >= CType(2, Int32) Then
+            If Convert.ToInt32(ar.Version) >= 2 Then
                 m_IPCRetryCount = ar.GetInt32()
                 m_IPCRetryInterval = ar.GetInt32()
             End If
