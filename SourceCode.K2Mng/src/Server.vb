@@ -172,7 +172,7 @@ Imports SourceCode.K2CSC
             ' As in every request here, Update follows the last field and precedes Call.
             ar.Update()
 
-            ArcKManager = Me.CSCClient.Call(ar, 3)
+            ArcKManager = Me.CSCClient.Call(ar, CShort(K2Manager.CallApp.KmsvrCall))
 
             If (ArcKManager Is Nothing) = False Then
                 bValid = ArcKManager.GetBool()
@@ -842,7 +842,7 @@ Imports SourceCode.K2CSC
                 ArKManager.AddVersion(Me.CSCClient.Version)
                 ArKManager.AddString("GetServerSettingsLight")
                 ArKManager.Update()
-                ar = Me.CSCClient.Call(ArKManager, 3)
+                ar = Me.CSCClient.Call(ArKManager, CShort(K2Manager.CallApp.KmsvrCall))
                 If Not (IsNothing(ar)) Then
                     Me.LoadLight(ar)
                     m_AdminRights = ar.GetBool()
@@ -865,7 +865,7 @@ Imports SourceCode.K2CSC
                 ArKManager.AddVersion(Me.CSCClient.Version)
                 ArKManager.AddString("GetServerSettings")
                 ArKManager.Update()
-                ar = Me.CSCClient.Call(ArKManager, 3)
+                ar = Me.CSCClient.Call(ArKManager, CShort(K2Manager.CallApp.KmsvrCall))
                 If Not (IsNothing(ar)) Then
 
                     Me.Load(ar)
