@@ -146,13 +146,10 @@ Public Class ErrorLogItem
     ''' another type, fails only when this runs.
     ''' </summary>
     Public Sub LoadIPCErrorDetails(ByVal oK2Manager As Object)
-        Dim arTemp As ArchiveX
         Dim oIPCErrorDetails As IPCErrorDetails
         Dim Ex As Exception
 
         Try
-            arTemp = New ArchiveX()
-
             ' When ObjectID is zero or less, no lookup is made and the current details stay as
             ' they are.
             If Me.m_ObjectID > 0 Then
@@ -182,13 +179,10 @@ Public Class ErrorLogItem
     ''' plain System.Exception.
     ''' </summary>
     Public Sub LoadIPCReturnErrorDetails(ByVal oK2Manager As Object)
-        Dim arTemp As ArchiveX
         Dim oIPCReturnErrorDetails As IPCReturnErrorDetails
         Dim Ex As Exception
 
         Try
-            arTemp = New ArchiveX()
-
             If Me.m_ID > 0 Then
                 oIPCReturnErrorDetails = New IPCReturnErrorDetails
 
@@ -210,13 +204,10 @@ Public Class ErrorLogItem
     ''' result keeps the current Code value.
     ''' </summary>
     Public Sub LoadCodeItem(ByVal oK2Manager As Object)
-        Dim arTemp As ArchiveX
         Dim oCodeItem As CodeItem
         Dim Ex As Exception
 
         Try
-            arTemp = New ArchiveX()
-
             If Me.m_ID > 0 Then
                 oCodeItem = New CodeItem
 
@@ -243,7 +234,6 @@ Public Class ErrorLogItem
     ''' </summary>
     Friend Sub Save(ByVal ar As ArchiveX)
         Try
-            Dim tmpVersion As SByte = ar.Version
             ar.AddInt64(m_ID)
             ar.AddInt64(m_TypeID)
             ar.AddString(m_TypeDescription)
@@ -273,7 +263,6 @@ Public Class ErrorLogItem
     ''' </summary>
     Friend Sub Load(ByVal ar As ArchiveX)
         Try
-            Dim tmpVersion As SByte = ar.Version
             m_ID = ar.GetInt64
             m_TypeID = ar.GetInt64
             m_TypeDescription = ar.GetString

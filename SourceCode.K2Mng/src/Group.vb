@@ -52,13 +52,10 @@ Public Class Group
 
 #Region "Public Methods"
     Public Sub LoadPermissions(ByVal oK2Manager As Object)
-        Dim arTemp As ArchiveX
         Dim oPermissions As Permissions
         Dim Ex As Exception
 
         Try
-            arTemp = New ArchiveX()
-
             ' In Visual Basic a Nothing string compares equal to "", so an unset name and an
             ' empty name both skip the lookup.
             If m_Name <> "" Then
@@ -85,8 +82,6 @@ Public Class Group
     ''' </summary>
     Public Sub Save(ByVal ar As ArchiveX)
         Try
-            Dim TotalCount As Long = 0
-
             ar.AddString(m_Name)
             ar.AddString(m_Description)
 
@@ -97,12 +92,6 @@ Public Class Group
 
     Public Sub Load(ByVal ar As ArchiveX)
         Try
-            Dim oPerms As Permissions
-            Dim TotalCount As Long = 0
-
-            oPerms = New Permissions
-            oPerms = m_Permissions
-
             m_Name = ar.GetString
             m_Description = ar.GetString
         Catch ex As Exception

@@ -556,7 +556,6 @@ Imports System.Web.Services
         Try
             ValidateAdminRights()
 
-            Dim ciReturn As New CodeItem
             Dim ar As New ArchiveX
             Dim arReturn As New ArchiveX
 
@@ -580,7 +579,6 @@ Imports System.Web.Services
         Try
             ValidateAdminRights()
 
-            Dim ciReturn As New CodeItem
             Dim ar As New ArchiveX
             Dim arReturn As New ArchiveX
 
@@ -604,7 +602,6 @@ Imports System.Web.Services
         Try
             ValidateAdminRights()
 
-            Dim ciReturn As New CodeItem
             Dim ar As New ArchiveX
             Dim arReturn As New ArchiveX
 
@@ -1364,7 +1361,6 @@ Imports System.Web.Services
 
             Dim arReturn As New ArchiveX
             Dim ar As New ArchiveX
-            Dim strUsers As String = ""
             Dim i As Integer
 
             If Not IsNothing(Me.Server.CSCClient) Then

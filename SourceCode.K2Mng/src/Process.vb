@@ -504,7 +504,6 @@ End Class
     ''' the current Processes.
     ''' </summary>
     Public Sub LoadProcessVersions(ByVal oK2Manager As Object)
-        Dim ar As New ArchiveX
         Try
             Dim oProcesses As Processes
             If m_ProcID > 0 Then
@@ -524,7 +523,6 @@ End Class
     ''' unchanged, so it stays Nothing until a call returns a collection.
     ''' </summary>
     Public Sub LoadInstances(ByVal oK2Manager As Object, Optional ByVal FolioFilter As String = Nothing, Optional ByVal OriginatorFilter As String = Nothing, Optional ByVal FromDate As String = Nothing, Optional ByVal ToDate As String = Nothing)
-        Dim ar As New ArchiveX
         Try
             Dim oProcessInstances As ProcessInstances
             If m_ProcSetID > 0 Then
@@ -543,7 +541,6 @@ End Class
     ''' Nothing name also skips the call. A Nothing result keeps the previous UserPermissions.
     ''' </summary>
     Public Sub LoadUserPermissions(ByVal oK2Manager As Object)
-        Dim ar As New ArchiveX
         Try
             Dim oPermissions As Permissions
             If Me.m_Name <> "" Then
@@ -562,7 +559,6 @@ End Class
     ''' to group permissions.
     ''' </summary>
     Public Sub LoadGroupPermissions(ByVal oK2Manager As Object)
-        Dim ar As New ArchiveX
         Dim oPermissions As Permissions
         Try
             If Me.m_Name <> "" Then
@@ -583,10 +579,6 @@ End Class
     ''' </summary>
     Friend Sub Save(ByVal ar As ArchiveX)
         Try
-            Dim i, count As Long
-            count = 0
-            i = 0
-
             ar.AddString(m_Name)
             ar.AddString(m_Description)
             ar.AddString(m_FullName)
@@ -603,8 +595,6 @@ End Class
     ''' instance and permission collections are left as they were.
     ''' </summary>
     Friend Sub Load(ByVal ar As ArchiveX)
-        Dim i, count As Long
-        count = 0
         Dim oProcesses As New Processes
         Try
             Me.m_Processes = oProcesses
@@ -782,11 +772,6 @@ End Class
 
     Friend Sub Save(ByVal ar As ArchiveX)
         Try
-            'Get the Version to export with the range of the versions allowed
-            Dim DocumentVersion As SByte
-            'Export property
-            DocumentVersion = ar.Version
-
             ' Records are read back positionally, so field order and widths here must mirror
             ' Load exactly. A change on one side misreads every following field.
             ar.AddInt32(m_ID)
@@ -813,11 +798,6 @@ End Class
     End Sub
     Friend Sub Load(ByVal ar As ArchiveX)
         Try
-            'Get the Version to export with the range of the versions allowed
-            Dim DocumentVersion As SByte
-            'Export property
-            DocumentVersion = ar.Version
-
             m_ID = ar.GetInt32()
             m_ProcID = ar.GetInt32()
             m_Status = ar.GetInt16()
@@ -942,7 +922,6 @@ End Class
     ''' Nothing result leaves it unchanged.
     ''' </summary>
     Public Sub LoadInstances(ByVal oK2Manager As Object)
-        Dim ar As New ArchiveX
         Try
             Dim oProcessInstances As ProcessInstances
             If m_ProcID > 0 Then

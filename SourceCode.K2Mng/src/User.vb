@@ -76,9 +76,7 @@ Imports SourceCode.Security.AccessControl
     Public Sub LoadPermissions(ByVal oK2Manager As Object)
 
         Try
-            Dim ar As ArchiveX
             Dim oPermissions As Permissions
-            ar = New ArchiveX
 
             If (m_Name <> "") Then
                 oPermissions = New Permissions
@@ -107,7 +105,6 @@ Imports SourceCode.Security.AccessControl
     Friend Sub Save(ByVal ar As ArchiveX)
 
         Try
-            Dim i As Long = 0
             ' Only these three strings are written, in the order Load reads them.
             ar.AddString(m_Name)
             ar.AddString(m_Description)
@@ -125,9 +122,6 @@ Imports SourceCode.Security.AccessControl
     Friend Sub Load(ByVal ar As ArchiveX)
 
         Try
-            Dim i As Long = 0
-            Dim p As New Permissions
-            p = m_Permissions
             ' Load leaves m_Permissions as it was.
             m_Name = ar.GetString()
             m_Description = ar.GetString()
