@@ -647,7 +647,7 @@ Imports System.Web.Services
         Try
             ValidateAdminRights()
 
-            Dim oCodeItems As New CodeItem
+            Dim oCodeItem As New CodeItem
             Dim arReturn As New ArchiveX
             Dim ar As New ArchiveX
 
@@ -659,9 +659,9 @@ Imports System.Web.Services
 
                 arReturn = Server.CSCClient.Call(ar, CShort(CallApp.KmsvrCall))
 
-                If Not IsNothing(arReturn) Then oCodeItems.Load(arReturn)
+                If Not IsNothing(arReturn) Then oCodeItem.Load(arReturn)
 
-                Return oCodeItems
+                Return oCodeItem
             End If
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -1152,41 +1152,41 @@ Imports System.Web.Services
 
             Dim arReturn As New ArchiveX
             Dim ar As New ArchiveX
-            Dim strUsers As String = ""
+            Dim strSettings As String = ""
             Dim bAnonymous As Boolean
 
             ar.AddString("UpdateServerSettings")
             ar.AddInt32(Me.Server.ServerID)
             If Not IsNothing(Me.Server.CSCClient) Then
-                strUsers &= "<Root>"
+                strSettings &= "<Root>"
 
-                strUsers &= "<ServerSetting Name=""Anonymous"""
-                strUsers &= " Value=""" & Me.Server.AllowAnonymous & """/>"
+                strSettings &= "<ServerSetting Name=""Anonymous"""
+                strSettings &= " Value=""" & Me.Server.AllowAnonymous & """/>"
                 bAnonymous = Me.Server.AllowAnonymous
 
-                strUsers &= "<ServerSetting Name=""UMName"""
-                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMName) & """/>"
+                strSettings &= "<ServerSetting Name=""UMName"""
+                strSettings &= " Value=""" & SecurityElement.Escape(Me.Server.UMName) & """/>"
 
-                strUsers &= "<ServerSetting Name=""UMAssembly"""
-                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMAssembly) & """/>"
+                strSettings &= "<ServerSetting Name=""UMAssembly"""
+                strSettings &= " Value=""" & SecurityElement.Escape(Me.Server.UMAssembly) & """/>"
 
-                strUsers &= "<ServerSetting Name=""UMType"""
-                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMType) & """/>"
+                strSettings &= "<ServerSetting Name=""UMType"""
+                strSettings &= " Value=""" & SecurityElement.Escape(Me.Server.UMType) & """/>"
 
-                strUsers &= "<ServerSetting Name=""UMData"""
-                strUsers &= " Value=""" & SecurityElement.Escape(Me.Server.UMData) & """/>"
+                strSettings &= "<ServerSetting Name=""UMData"""
+                strSettings &= " Value=""" & SecurityElement.Escape(Me.Server.UMData) & """/>"
 
-                strUsers &= "<ServerSetting Name=""IPCRetryCount"""
-                strUsers &= " Value=""" & Me.Server.IPCRetryCount & """/>"
+                strSettings &= "<ServerSetting Name=""IPCRetryCount"""
+                strSettings &= " Value=""" & Me.Server.IPCRetryCount & """/>"
 
-                strUsers &= "<ServerSetting Name=""IPCRetryInterval"""
-                strUsers &= " Value=""" & Me.Server.IPCRetryInterval & """/>"
+                strSettings &= "<ServerSetting Name=""IPCRetryInterval"""
+                strSettings &= " Value=""" & Me.Server.IPCRetryInterval & """/>"
 
-                strUsers &= "<ServerSetting Name=""ManagedUsers"""
-                strUsers &= " Value=""" & Me.Server.ManagedUsersEnableForWorklist & """/>"
+                strSettings &= "<ServerSetting Name=""ManagedUsers"""
+                strSettings &= " Value=""" & Me.Server.ManagedUsersEnableForWorklist & """/>"
 
-                strUsers &= "</Root>"
-                ar.AddString(strUsers)
+                strSettings &= "</Root>"
+                ar.AddString(strSettings)
                 ar.AddString(Me.Server.DBServer)
                 ar.AddString(Me.Server.DBName)
                 ar.AddString(Me.Server.DBUser)
