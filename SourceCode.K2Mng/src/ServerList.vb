@@ -56,14 +56,14 @@ Imports System.ComponentModel
     Friend Sub Load(ByVal ar As ArchiveX)
 
         Try
-            Dim x As Long = 0
+            Dim nCount As Long = 0
             Dim c As Long = 0
             Dim oListItem As ServerListItem
 
             ' Reads an Int32 count, then that many items. A count of 0 or less adds nothing. Items
             ' are appended, so call RemoveAll first to replace the list.
-            x = ar.GetInt32()
-            For c = 1 To x
+            nCount = ar.GetInt32()
+            For c = 1 To nCount
                 oListItem = New ServerListItem
                 oListItem.Load(ar)
                 Me.Add(oListItem)

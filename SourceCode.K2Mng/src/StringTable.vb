@@ -75,16 +75,16 @@ Imports System.ComponentModel
     Friend Sub Load(ByVal ar As ArchiveX)
 
         Try
-            Dim x As Long = 0
+            Dim nCount As Long = 0
             Dim c As Long = 0
             Dim oStringTableEntry As StringTableEntry
 
             ' Layout is an Int32 count, then PrimaryFolder, then the entries. The folder sits
             ' between the count and the entries. Entries are appended to any already held, and a
             ' count of 0 or less adds none.
-            x = ar.GetInt32()
+            nCount = ar.GetInt32()
             PrimaryFolder = ar.GetString()
-            For c = 1 To x
+            For c = 1 To nCount
                 oStringTableEntry = New StringTableEntry
                 oStringTableEntry.Load(ar)
                 Me.Add(oStringTableEntry)

@@ -59,14 +59,14 @@ Imports System.ComponentModel
 
     Friend Sub Load(ByVal ar As ArchiveX)
         Try
-            Dim x As Long = 0
+            Dim nCount As Long = 0
             Dim c As Long = 0
             Dim oUser As User
 
             ' Reads an Int32 count, then that many users. A count of 0 or less adds nothing. Users
             ' are appended, so call RemoveAll first to replace the list.
-            x = ar.GetInt32()
-            For c = 1 To x
+            nCount = ar.GetInt32()
+            For c = 1 To nCount
                 oUser = New User
                 oUser.Load(ar)
                 Me.Add(oUser)
