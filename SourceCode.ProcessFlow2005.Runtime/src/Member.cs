@@ -249,8 +249,8 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			string rtnValue = this.GetTemplate();
 			string block="";
 
-			string blockname, blockValue;
-			int kk, kkk;			
+			string instanceBlock, blockValue;
+			int blockBegin, blockEnd;			
 
 			string vGuid = System.Guid.NewGuid().ToString().Replace("-","").Replace("{","").Replace("}","");
 
@@ -340,28 +340,28 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			rtnValue = rtnValue.Replace("[*MEMBERICONID*]", "img" + vGuid).Replace("[*MEMBERFORWARDINGCONTROLNAME*]", "for" + vGuid).Replace("[*MEMBERNAME*]", SecurityElement.Escape(mName)).Replace("[*MEMBERINSTRUCTIONS*]", SecurityElement.Escape(XmlConvert.DecodeName(mDescription))).Replace("[*MEMBERCOMMENTS*]", SecurityElement.Escape(XmlConvert.DecodeName(mComments))).Replace("[*TOOLTIP_DETAILS*]", RM.GetString("s_TOOLTIP_DETAILS_USER", CI));
 
 			/****** BLOCK 2 *****/												
-			kk = rtnValue.IndexOf("[*BLOCK BEGIN 2*]");
-			kkk = rtnValue.IndexOf("[*BLOCK END 2*]");
-			blockname = rtnValue.Substring(kk+17, kkk-kk-17);
+			blockBegin = rtnValue.IndexOf("[*BLOCK BEGIN 2*]");
+			blockEnd = rtnValue.IndexOf("[*BLOCK END 2*]");
+			instanceBlock = rtnValue.Substring(blockBegin+17, blockEnd-blockBegin-17);
 			blockValue = "";
 			int i = 0;
 			foreach(StringStringEntry sse in mVisibleProperties)
 			{				
 				i++;
-				blockValue += blockname.Replace("[*VISIBLEPROPERTIESNAME*]", SecurityElement.Escape(sse.Key)).Replace("[*VISIBLEPROPERTIESVALUE*]", SecurityElement.Escape(sse.Value));
+				blockValue += instanceBlock.Replace("[*VISIBLEPROPERTIESNAME*]", SecurityElement.Escape(sse.Key)).Replace("[*VISIBLEPROPERTIESVALUE*]", SecurityElement.Escape(sse.Value));
 			}
-			rtnValue = rtnValue.Replace("[*BLOCK BEGIN 2*]" + blockname + "[*BLOCK END 2*]", blockValue);			
+			rtnValue = rtnValue.Replace("[*BLOCK BEGIN 2*]" + instanceBlock + "[*BLOCK END 2*]", blockValue);			
 
 			/****** BLOCK 1 *****/												
-			kk = rtnValue.IndexOf("[*BLOCK BEGIN*]");
-			kkk = rtnValue.IndexOf("[*BLOCK END*]");
-			blockname = rtnValue.Substring(kk+15, kkk-kk-15);
+			blockBegin = rtnValue.IndexOf("[*BLOCK BEGIN*]");
+			blockEnd = rtnValue.IndexOf("[*BLOCK END*]");
+			instanceBlock = rtnValue.Substring(blockBegin+15, blockEnd-blockBegin-15);
 			blockValue = "";
 			foreach(Target fwdTarget in mForwards)
 			{
-				blockValue += blockname.Replace("[*MEMBERFORWARDINGHTML*]", fwdTarget.GetHTML(RM, CI)).Replace("[*MEMBERFORWARDARROW*]", "images\\arrow-forward.ico");
+				blockValue += instanceBlock.Replace("[*MEMBERFORWARDINGHTML*]", fwdTarget.GetHTML(RM, CI)).Replace("[*MEMBERFORWARDARROW*]", "images\\arrow-forward.ico");
 			}
-			rtnValue = rtnValue.Replace("[*BLOCK BEGIN*]" + blockname + "[*BLOCK END*]", blockValue);			
+			rtnValue = rtnValue.Replace("[*BLOCK BEGIN*]" + instanceBlock + "[*BLOCK END*]", blockValue);			
 			if(Keep_SERIALTARGETS_Tag) 
 				return rtnValue;
 			else
