@@ -449,9 +449,9 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			int indexOf_BlockEnd = -1;
 			string InstanceBlock = "";
 			string TempResult = "";
-			int indexOf_BlockBegin5 = -1;
-			int indexOf_BlockEnd5 = -1;
-			string InstanceBlock5 = "";
+			int indexOf_ArrowBlockBegin = -1;
+			int indexOf_ArrowBlockEnd = -1;
+			string ArrowBlock = "";
 
 			switch (this.mType)
 			{
@@ -654,12 +654,12 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					// Block 3 is looked up in the accumulated text, so IndexOf finds the first
 					// remaining block 3. Replacing it strips those markers and keeps the contents,
 					// then the down-arrow image is filled in.
-					indexOf_BlockBegin5 = TempResult.IndexOf("[*BLOCK BEGIN 3*]");
-					indexOf_BlockEnd5 = TempResult.IndexOf("[*BLOCK END 3*]");
-					InstanceBlock5 = TempResult.Substring(indexOf_BlockBegin5 + 17, (indexOf_BlockEnd5 - indexOf_BlockBegin5) - 17);
+					indexOf_ArrowBlockBegin = TempResult.IndexOf("[*BLOCK BEGIN 3*]");
+					indexOf_ArrowBlockEnd = TempResult.IndexOf("[*BLOCK END 3*]");
+					ArrowBlock = TempResult.Substring(indexOf_ArrowBlockBegin + 17, (indexOf_ArrowBlockEnd - indexOf_ArrowBlockBegin) - 17);
 					// String.Replace replaces every match. If two copies have identical inner
 					// text, they are unwrapped together here.
-					TempResult = TempResult.Replace("[*BLOCK BEGIN 3*]" + InstanceBlock5 + "[*BLOCK END 3*]", InstanceBlock5).Replace("[*TARGETARROWDOWN*]", "images\\Down-Arrow.gif");
+					TempResult = TempResult.Replace("[*BLOCK BEGIN 3*]" + ArrowBlock + "[*BLOCK END 3*]", ArrowBlock).Replace("[*TARGETARROWDOWN*]", "images\\Down-Arrow.gif");
 				}
 				Result = Result.Replace("[*BLOCK BEGIN 2*]" + InstanceBlock + "[*BLOCK END 2*]", TempResult);
 			}
