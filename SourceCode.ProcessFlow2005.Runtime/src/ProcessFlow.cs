@@ -366,16 +366,16 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			if (blnCalculate) 
 			{
 				// calculate...
-				int i = 0;
-				int j = 0;
+				int totalTargets = 0;
+				int pendingTargets = 0;
 
 				foreach(Step S in this.mSteps) 
 				{
-					S.CalculateCompleted(ref i, ref j);
+					S.CalculateCompleted(ref totalTargets, ref pendingTargets);
 				}
 
-				double dd = ((double) j / (double) i) * 100;
-				if (i > 0) this.mCompleted = System.Convert.ToByte(100 - System.Convert.ToByte(dd));
+				double d = ((double) pendingTargets / (double) totalTargets) * 100;
+				if (totalTargets > 0) this.mCompleted = System.Convert.ToByte(100 - System.Convert.ToByte(d));
 			}
 		}
 	
@@ -630,13 +630,13 @@ namespace SourceCode.ProcessFlow2005.Runtime
         public void RecalculateCompleted()
         {
             int totalTargets = 0;
-            int completedTargets = 0;
+            int pendingTargets = 0;
             foreach (Step S in this.mSteps)
             {
-                S.CalculateCompleted(ref totalTargets, ref completedTargets);
+                S.CalculateCompleted(ref totalTargets, ref pendingTargets);
             }
             
-            double d = ((double)completedTargets / (double)totalTargets) * 100;
+            double d = ((double)pendingTargets / (double)totalTargets) * 100;
             if (totalTargets > 0) this.mCompleted = System.Convert.ToByte(100 - System.Convert.ToByte(d));
         }
         
