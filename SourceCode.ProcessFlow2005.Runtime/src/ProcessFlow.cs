@@ -502,7 +502,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
             // display if there is something to display
 			if (RowDetails.MainValue.Trim().Length > 0) 
 			{
-				string strOut = GetPropertyGridTableHTML().Replace("[*PROPERTYDETAILSID*]", Guid.NewGuid().ToString().Replace("-", "").Replace("{", "").Replace("}", "")).Replace("[*NUMBEROFPROPERTIES*]", Settings.Settings.Count.ToString());
+				string strOut = GetMemberPropertyTemplate().Replace("[*PROPERTYDETAILSID*]", Guid.NewGuid().ToString().Replace("-", "").Replace("{", "").Replace("}", "")).Replace("[*NUMBEROFPROPERTIES*]", Settings.Settings.Count.ToString());
 
 				// value block...
 				string strValueBlock = TemplateHelper.GetBlock("VALUE BLOCK", strOut);
@@ -882,7 +882,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 		/// This private method returns the member property template.
 		/// </summary>
 		/// <returns>String</returns>
-		private string GetPropertyGridTableHTML() 
+		private string GetMemberPropertyTemplate() 
 		{
 			// setup...
 			Assembly sourceAssembly = this.GetType().Assembly;
