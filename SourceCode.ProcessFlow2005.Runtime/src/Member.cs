@@ -376,7 +376,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			return S.Substring(0,1).ToUpper() + S.Substring(1);
 		}
 
-		internal void GetPropertyHTML(string CurrentStepGuid, PropertyGridSettings Settings)
+		internal void CollectPropertyRows(string CurrentStepGuid, PropertyGridSettings Settings)
 		{		
 			PropertyRow propertyRow = new PropertyRow(mCommentsChanged);
 
@@ -428,7 +428,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			
 			foreach(Target forwarded in mForwards)
 			{
-				forwarded.GetPropertyHTML(CurrentStepGuid, Settings);
+				forwarded.CollectPropertyRows(CurrentStepGuid, Settings);
 			}
 		}
 		

@@ -595,7 +595,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			// sort all our details first before we use them.
 			foreach(Step S in this.mSteps) 
 			{
-				S.GetPropertyHTML(Settings);
+				S.CollectPropertyRows(Settings);
 
 				((ArrayList) Settings.ReturnValuesByStep[S.Guid]).Sort(new PropertyRow.SortBy(Settings.SortFieldIndex, Settings.SortType));
 			}
@@ -649,7 +649,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			// sort all our details first before we use them.
 			foreach (Step S in this.mSteps) 
 			{
-				S.GetPropertyHTML(Settings);
+				S.CollectPropertyRows(Settings);
 				((ArrayList) Settings.ReturnValuesByStep[S.Guid]).Sort(new PropertyRow.SortBy(Settings.SortFieldIndex, Settings.SortType));
 			}
 

@@ -337,14 +337,14 @@ namespace SourceCode.ProcessFlow2005.Runtime
 
         #region HTML
 
-        internal void GetPropertyHTML(PropertyGridSettings Settings)
+        internal void CollectPropertyRows(PropertyGridSettings Settings)
         {
             // Starts a fresh list under this step's GUID. Each target then adds its return values
             // to that list.
             Settings.ReturnValuesByStep[mGUID] = new ArrayList();
             foreach (Target T in mTargets)
             {
-                T.GetPropertyHTML(mGUID, Settings);
+                T.CollectPropertyRows(mGUID, Settings);
             }
         }
 

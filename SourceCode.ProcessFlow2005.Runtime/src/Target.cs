@@ -671,7 +671,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			return Result;
 		}
 
-		internal void GetPropertyHTML(string CurrentStepGuid, PropertyGridSettings Settings)
+		internal void CollectPropertyRows(string CurrentStepGuid, PropertyGridSettings Settings)
 		{
 			PropertyRow PR = new PropertyRow(System.DateTime.Now);
 
@@ -782,11 +782,11 @@ namespace SourceCode.ProcessFlow2005.Runtime
 
 			foreach (Target T in this.mTargets)
 			{
-				T.GetPropertyHTML(CurrentStepGuid, Settings);
+				T.CollectPropertyRows(CurrentStepGuid, Settings);
 			}
 			foreach (Member M in this.mMembers)
 			{
-				M.GetPropertyHTML(CurrentStepGuid, Settings);
+				M.CollectPropertyRows(CurrentStepGuid, Settings);
 			}
 		}
 		
