@@ -35,8 +35,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				SoapFormatter soapFormatter = new SoapFormatter();
 				soapFormatter.SurrogateSelector = DateTimeSurrogate.Selector();
 				soapFormatter.Binder = new SoapTypeBinder();
-				object obj = soapFormatter.Deserialize(memoryStream);								
-				member = (Member) obj;
+				member = (Member) soapFormatter.Deserialize(memoryStream);
 			}
 			catch (Exception ex)
 			{				
@@ -213,7 +212,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			{
 				foreach(XmlNode xn in Node.SelectSingleNode("targets").SelectNodes("target"))
 				{
-					Target forwardTarget = new Target(xn, (Step)null, ParentTarget, ParentMember);					
+					Target forwardTarget = new Target(xn, null, ParentTarget, ParentMember);					
 					this.mForwards.Add(forwardTarget);
 				}
 				if(mForwards.Count > 0 && (mStatus != Statuses.Forwarded && mStatus != Statuses.Redirected))

@@ -110,12 +110,11 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				SoapFormatter objFormatter = new SoapFormatter();
 				objFormatter.SurrogateSelector = DateTimeSurrogate.Selector();
 				objFormatter.Binder = new SoapTypeBinder();
-				object objObject = objFormatter.Deserialize(objMemoryStream);
 
 				// set result...
-				objProcessFlow = (ProcessFlow) objObject;
+				objProcessFlow = (ProcessFlow) objFormatter.Deserialize(objMemoryStream);
 
-				((ProcessFlow) objObject).SetCulture(); 
+				objProcessFlow.SetCulture(); 
 			} 
 			catch (Exception objException) 
 			{
@@ -532,7 +531,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				strOut = strOut.Replace("[*EXPANDIMAGE*]", "images\\GroupExpand-plus.gif");
 				strOut = strOut.Replace("[*EXPANDHEADER*]", Settings.ExpandHeadingName);
 				strOut = strOut.Replace("[*EXPANDDETAILS*]", SecurityElement.Escape(RowDetails.MainValue));
-				strOut = strOut.Replace("[*EXPANDWIDTH*]", ((long)(100 * Settings.Settings.Count - 20)).ToString());
+				strOut = strOut.Replace("[*EXPANDWIDTH*]", (100 * Settings.Settings.Count - 20).ToString());
 
 				return strOut;
 			}
