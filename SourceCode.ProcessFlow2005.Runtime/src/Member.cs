@@ -343,10 +343,8 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			blockEnd = rtnValue.IndexOf("[*BLOCK END 2*]");
 			instanceBlock = rtnValue.Substring(blockBegin+17, blockEnd-blockBegin-17);
 			blockValue = "";
-			int i = 0;
 			foreach(StringStringEntry sse in mVisibleProperties)
 			{				
-				i++;
 				blockValue += instanceBlock.Replace("[*VISIBLEPROPERTIESNAME*]", SecurityElement.Escape(sse.Key)).Replace("[*VISIBLEPROPERTIESVALUE*]", SecurityElement.Escape(sse.Value));
 			}
 			rtnValue = rtnValue.Replace("[*BLOCK BEGIN 2*]" + instanceBlock + "[*BLOCK END 2*]", blockValue);			

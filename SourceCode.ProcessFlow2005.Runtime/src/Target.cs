@@ -615,10 +615,8 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					InstanceBlock = Result.Substring(indexOf_BlockBegin + 17, (indexOf_BlockEnd - indexOf_BlockBegin) - 17);
 					TempResult = "";
 
-					counter = 0;
 					foreach (StringStringEntry S in this.mVisibleProperties)
 					{
-						counter++;
                         TempResult = TempResult + InstanceBlock.Replace("[*VISIBLEPROPERTIESNAME*]", SecurityElement.Escape(S.Key)).Replace("[*VISIBLEPROPERTIESVALUE*]", SecurityElement.Escape(S.Value));
 					}
 					Result = Result.Replace("[*BLOCK BEGIN 5*]" + InstanceBlock + "[*BLOCK END 5*]", TempResult);					
@@ -644,11 +642,8 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				// and each forwarded target renders its own HTML into one copy of that block.
 				InstanceBlock = Result.Substring(indexOf_BlockBegin + 17, (indexOf_BlockEnd - indexOf_BlockBegin) - 17);
 				TempResult = "";
-				int counter;
-				counter = 0;
 				foreach (Target T in this.mTargets)
 				{
-					counter++;
                     TempResult = TempResult + InstanceBlock.Replace("[*TARGETTARGET*]", T.GetHTML(RM, CI));
 				    
 					// Block 3 is looked up in the accumulated text, so IndexOf finds the first
