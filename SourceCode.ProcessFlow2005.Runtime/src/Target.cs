@@ -723,9 +723,9 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					break;
 			}
 
-			foreach (StringStringEntry SSH in Settings.Settings)
+			foreach (StringStringEntry Entry in Settings.Settings)
 			{
-				switch (SSH.Value.ToLower())
+				switch (Entry.Value.ToLower())
 				{
 					case "escalated":
 						PR.AddValue(GetUpper(this.mEscalated.ToString()));						
@@ -768,7 +768,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 						PR.AddValue(GetUpper(this.mActionChanged.ToString(Thread.CurrentThread.CurrentCulture.DateTimeFormat)));
 						break;
 					default:
-						PR.AddValue(GetUpper(this.mVisibleProperties[SSH.Value]));
+						PR.AddValue(GetUpper(this.mVisibleProperties[Entry.Value]));
 						break;
 				}
 			}
