@@ -507,7 +507,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 				string strValueBlock = TemplateHelper.GetBlock("VALUE BLOCK", strOut);
 
 				// repeat another 'cell'....
-				string strOut2 = "";
+				string strValueCells = "";
 
 				// property values...
 				int i = 0;
@@ -517,7 +517,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					i++;
 					if (i > 1) 
 					{
-						strOut2 += strValueBlock.Replace("[*VALUE*]", SecurityElement.Escape(objProperty) + "&nbsp;");
+						strValueCells += strValueBlock.Replace("[*VALUE*]", SecurityElement.Escape(objProperty) + "&nbsp;");
 					} 
 					else 
 					{
@@ -525,7 +525,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					}
 				}
 
-				strOut = TemplateHelper.ReplaceBlock("VALUE BLOCK", strOut2, strOut);
+				strOut = TemplateHelper.ReplaceBlock("VALUE BLOCK", strValueCells, strOut);
 
 				// expand details...
 				strOut = strOut.Replace("[*EXPANDIMAGE*]", "images\\GroupExpand-plus.gif");
@@ -559,28 +559,28 @@ namespace SourceCode.ProcessFlow2005.Runtime
                 // replace the id of the step...
                 strOut = strOut.Replace("[*STEPID*]", Guid.NewGuid().ToString().Replace("-", "").Replace("{", "").Replace("}", "")).Replace("[*EXPANDIMAGE*]", "images\\GroupExpand-plus.gif");
 
-                string strOut2 = "";
+                string strTargetRows = "";
 
                 // get the headings...
                 string propertyHeadingTemplate = GetPropertyHeadingTemplate();
 
                 string strHeadingBlock = TemplateHelper.GetBlock("HEADING BLOCK", propertyHeadingTemplate);
-                string strOut3 = "";
+                string strHeadings = "";
 
                 // build and show the heading...
                 foreach (StringStringEntry objEntry in Settings.Settings)
                 {
-                    strOut3 += strHeadingBlock.Replace("[*VALUE*]", objEntry.Key);
+                    strHeadings += strHeadingBlock.Replace("[*VALUE*]", objEntry.Key);
                 }
-                strOut = strOut.Replace("[*TARGETHEADING*]", strOut3);
+                strOut = strOut.Replace("[*TARGETHEADING*]", strHeadings);
                 foreach (PropertyRow objPropertyRow in (ArrayList)Settings.ReturnValuesByStep[S.Guid])
                 {
-                    strOut2 += GetMemberPropertyHTML(Settings, objPropertyRow);
+                    strTargetRows += GetMemberPropertyHTML(Settings, objPropertyRow);
                 }
 
-                if (strOut2.Trim().Length > 0)
+                if (strTargetRows.Trim().Length > 0)
                 {
-                    strOutHTML += strOut.Replace("[*STEPTARGETS*]", strOut2);
+                    strOutHTML += strOut.Replace("[*STEPTARGETS*]", strTargetRows);
                 }
             }
             return strOutHTML;
@@ -693,7 +693,7 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			string strOut = "<script language=\"jscript\">" + GetScriptTemplate() + "</script>" + GetTemplate();
 
 			//# block heading...
-			string strHeadingBlock;
+			string strEscalatedBlock;
 			strOut = strOut.Replace("[*S_SITEHEADER*]", SecurityElement.Escape(DocLibName));
 			strOut = strOut.Replace("[*S_WORKFLOWNAME*]", SecurityElement.Escape(WFTitle));
 
@@ -725,12 +725,12 @@ namespace SourceCode.ProcessFlow2005.Runtime
 					strOut = strOut.Replace("[*END COMPLETE REPEAT*]", "");
 				}
 			} 
-			//# block heading...
+			//# escalated block...
 			string strBlock = TemplateHelper.GetBlock("ESCALATED BLOCK", strOut);
 			if (mEscalated > 0) 
 			{
-				strHeadingBlock = strBlock.Replace("[*MEMBERESCALATEDICON*]", "images\\escalated.gif");
-				strOut = TemplateHelper.ReplaceBlock("ESCALATED BLOCK", strHeadingBlock, strOut);
+				strEscalatedBlock = strBlock.Replace("[*MEMBERESCALATEDICON*]", "images\\escalated.gif");
+				strOut = TemplateHelper.ReplaceBlock("ESCALATED BLOCK", strEscalatedBlock, strOut);
 				strOut = strOut.Replace("[*TOOLTIP_ESCALATED*]", mResourceManager.GetString("s_TOOLTIP_ESCALATED", mCultureInfo).Replace("[**]", mEscalated.ToString()));
 			} 
 			else 
@@ -741,15 +741,15 @@ namespace SourceCode.ProcessFlow2005.Runtime
 			int iStart = strOut.IndexOf("[*BLOCK BEGIN*]");
 			int iEnd = strOut.IndexOf("[*BLOCK END*]");
 
-			string strOut2 = strOut.Substring(iStart + 15, iEnd - iStart - 15);
-			string strOut3 = "";
+			string strStepBlock = strOut.Substring(iStart + 15, iEnd - iStart - 15);
+			string strSteps = "";
 			
 			foreach (Step S in this.Steps)
 			{
-				strOut3 += strOut2.Replace("[*STEP*]", S.GetHTML(mResourceManager, mCultureInfo));
+				strSteps += strStepBlock.Replace("[*STEP*]", S.GetHTML(mResourceManager, mCultureInfo));
 			}
 
-			strOut = strOut.Replace("[*BLOCK BEGIN*]" + strOut2 + "[*BLOCK END*]", strOut3);
+			strOut = strOut.Replace("[*BLOCK BEGIN*]" + strStepBlock + "[*BLOCK END*]", strSteps);
 
 			return GetStyles(strOut);
 		}
